@@ -60,6 +60,15 @@ Public Class HttpClient : Inherits MarshalByRefObject : Implements IDisposable
 		End Get
 	End Property
 
+	Private Shared mLastId As Integer
+	Protected ReadOnly mId As Integer = Interlocked.Increment(mLastId)
+	''' <summary> The connection's number, counted from 1 in the process. </summary>
+	Public ReadOnly Property Id As Integer
+		Get
+			Return mId
+		End Get
+	End Property
+
 	Friend ReadOnly Property ClientStream As Stream
 		Get
 			Return mStream
@@ -122,7 +131,7 @@ Public Class HttpClient : Inherits MarshalByRefObject : Implements IDisposable
           Disconnect() : Exit Sub
         End If
 
-        For offset As Int32 = 0 To length - 2
+        For offset As Int32 = 0 To length - 1
           If mRequest Is Nothing Then
             mRequest = New HttpRequest(Me) : mTextBuf = New StringBuilder(mBuffer.Length)
           End If
@@ -138,9 +147,7 @@ Public Class HttpClient : Inherits MarshalByRefObject : Implements IDisposable
             Else
               mTextBuf.Append(Encoding.ASCII.GetString(mBuffer, offset, length - offset)) : offset = length
             End If
-          End If
-
-          If mRequest.ContentLength <> 0 Then
+          Else
             mRequest.AppendContent(mBuffer, offset, length - offset) : offset = length
           End If
 
@@ -185,13 +192,20 @@ Public Class HttpClient : Inherits MarshalByRefObject : Implements IDisposable
 		End SyncLock
   End Sub
 
+  ''' <summary> Answers the current request with Text as an XML body; with no text, a 500. </summary>
+  Public Sub SendResponse(ByVal Text As String)
+    If Text Is Nothing Then mRequest.Response.SendStatus(STATUS_INTERNAL_SERVER_ERROR) : Exit Sub
+    mRequest.Response.ContentType = "text/xml; charset=utf-8"
+    mRequest.Response.WriteText(Text)
+  End Sub
+
   Protected Sub mServer_Stopping(ByVal Server As HttpServer)
     If mProcessingThread IsNot Nothing Then Me.mProcessingThread.Abort()
   End Sub
 
   Private Sub OnServerIdle(ByVal Server As HttpServer)
     Me.mIdleTime = Me.mIdleTime + 1
-    If Me.mIdleTime > mServer.ClientTimeout And mPreventTimeout = False Then
+    If Me.mIdleTime > mServer.Timeout And mPreventTimeout = False Then
       Me.Disconnect()
     End If
   End Sub

@@ -247,7 +247,7 @@ Public Class HttpServer
 
         Me.OnStopping()
         ' Set the flag first, then stop the listener. Stopping it makes the blocked
-        ' AcceptTcpClient throw, and the loop then exits on the flag.
+        ' AcceptSocket throw, and the loop then exits on the flag.
         Me._ShutdownPending = True
 
         If Me._Listen IsNot Nothing Then
@@ -292,7 +292,7 @@ Public Class HttpServer
     End Sub
     Protected Overridable Sub OnClientConnected(Client As HttpClient)
         ' Every notification from the client is handled as a disconnect.
-        AddHandler Client.NotificationSink, AddressOf Me.OnClientStatusChanged
+        AddHandler Client.Disconnected, AddressOf Me.OnClientStatusChanged
 
         If Me.LogConnections Then
             LogInfo("Client count: {0}", Client.Id)
@@ -323,7 +323,7 @@ Public Class HttpServer
 
     Protected Overridable Sub OnValidRequestReceived(Client As HttpClient, Request As HttpRequest)
         If Me.LogRequests Then
-            LogInfo("Request received from {0}: {1} {2}", Client.RemoteEndPoint, Request.RequestType, Request.Uri.ToString())
+            LogInfo("Request received from {0}: {1} {2}", Client.RemoteIPEndPoint, Request.RequestType, Request.Uri.ToString())
         End If
 
         RaiseEvent ValidRequestReceived(Me, Client, Request)
@@ -348,7 +348,7 @@ Public Class HttpServer
                 Dim Client As HttpClient
 
                 Try
-                    Client = New HttpClient(Me, Me._Listen.AcceptTcpClient())
+                    Client = New HttpClient(Me, Me._Listen.AcceptSocket())
 
                 Catch ioe As IOException
                     Trace.WriteLine(ioe.Message)
@@ -483,10 +483,19 @@ Public Class HttpServer
             Me.OnInvalidRequestReceived(Client, Request)
         End If
     End Sub
+    ''' <summary> Logs an HttpRequestException that carried no status. </summary>
+    Friend Sub RaiseError(Message As String)
+        Logger.Log(LogLevel.Error, "HTTP Server at {0}: {1}", Me._ServerUri, Message)
+    End Sub
+
+    ''' <summary> Answers Request with Status (e.g. STATUS_NOT_IMPLEMENTED) and closes the connection. </summary>
+    Protected Sub SendErrorResponse(Client As HttpClient, Request As HttpRequest, Status As String)
+        Request.Response.SendStatus(Status)
+    End Sub
 #End Region
 
     Protected Friend Sub LogInfo(Format As String, ParamArray Args() As Object)
-        SystemLogger.Log(LogLevel.INFO, Format, Args)
+        Logger.Log(LogLevel.INFO, Format, Args)
     End Sub
 
 #Region " Timer Handler "
