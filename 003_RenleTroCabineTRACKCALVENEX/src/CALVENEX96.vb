@@ -100,8 +100,8 @@ Imports RenleTro.Utility.ArrayEx
   Public Const MaxItemAlphaCodeValue As Byte = 1
   Public Const MinItemNumericValue As ULong = 0UL
   ''' <summary>
-  ''' Twelve nines. This fits in the low 44 bits of the encoded item number, whose mask
-  ''' &amp;HFFFFFFFFFFF is 17592186044415.
+  ''' Twelve nines. This fits in the low 40 bits of the encoded item number, whose mask
+  ''' &amp;HFFFFFFFFFF is 1099511627775.
   ''' </summary>
   Public Const MaxItemNumericValue As ULong = 999999999999UL
   Public Const MinMfrCode As Byte = 1
@@ -247,7 +247,7 @@ Imports RenleTro.Utility.ArrayEx
   Public Sub New(ByVal CALVENEXTag As CALVENEX96)
     ' The copy is rebuilt through the raw-data constructor, so it goes through the same AFI
     ' check as a tag read from data.
-    Me.New(CALVENEXTag.Gen2PC, CALVENEXTag.PC)
+    Me.New(CALVENEXTag.Gen2PC, CALVENEXTag.EPCData)
   End Sub
 
   ' Main implementation constructor
@@ -259,7 +259,7 @@ Imports RenleTro.Utility.ArrayEx
                  ByVal ShiftDate As DateTime, ByVal Shift As Byte, ByVal SerialNumber As UInt16)
     ' The base is created with the PC for the filter value before any field is written. Each
     ' setter below is given the range constants for its own field.
-    MyBase.New(NumBits, AFIToPC(FilterValue))
+    MyBase.New(NumBits, FilterValueToAFI(FilterValue))
     ' Store the filter value for this tag
     Me.FilterValue = FilterValue
     ' Store the process code for this tag
@@ -289,7 +289,7 @@ Imports RenleTro.Utility.ArrayEx
                  ByVal ProcCodeCheck As ProcessCodes, _
                  ByVal MfrCode As Byte, ByVal PlantCode As Byte, ByVal StationId As Byte, _
                  ByVal ShiftDateString As String, ByVal Shift As Byte, ByVal SerialNumber As UInt16)
-    MyBase.New(NumBits, AFIToPC(FilterValue))
+    MyBase.New(NumBits, FilterValueToAFI(FilterValue))
     Try
 
       ' Store the filter value for this tag
@@ -367,10 +367,10 @@ Imports RenleTro.Utility.ArrayEx
   ' The Process Code
   Public Property ProcCode() As ProcessCodes
     Get
-      Return CType(GetNumericField("ProcCode", 0, 4, MinProcCode, MaxProcCode), ProcessCodes)
+      Return CType(GetNumericField("ProcCode", 0, 3, MinProcCode, MaxProcCode), ProcessCodes)
     End Get
     Protected Set(ByVal value As ProcessCodes)
-      SetNumericField("ProcCode", 16, 4, MinProcCode, MaxProcCode, CByte(value))
+      SetNumericField("ProcCode", 0, 3, MinProcCode, MaxProcCode, CByte(value))
     End Set
   End Property
 
@@ -383,10 +383,10 @@ Imports RenleTro.Utility.ArrayEx
     Get
       ' Decoding goes through DecodeItemNumber and encoding through EncodeItemNumber, so an
       ' invalid item number is rejected when it is set.
-      Return GetStringField("ItemNumber", 32, 56, AddressOf DecodeItemNumber)
+      Return GetStringField("ItemNumber", 3, 41, AddressOf DecodeItemNumber)
     End Get
     Set(ByVal value As String)
-      SetStringField("ItemNumber", 40, 56, AddressOf EncodeItemNumber, value)
+      SetStringField("ItemNumber", 3, 41, AddressOf EncodeItemNumber, value)
     End Set
   End Property
 
@@ -408,7 +408,7 @@ Imports RenleTro.Utility.ArrayEx
   Public ReadOnly Property ItemAlphaCodeValue() As Integer
     Get
       ' Extract the encoded value
-      Return CInt(GetNumericField("ItemAlphaCode", 52, 4, MinItemAlphaCodeValue, MaxItemAlphaCodeValue))
+      Return CInt(GetNumericField("ItemAlphaCode", 3, 1, MinItemAlphaCodeValue, MaxItemAlphaCodeValue))
     End Get
   End Property
 
@@ -419,57 +419,57 @@ Imports RenleTro.Utility.ArrayEx
   Public ReadOnly Property ItemNumericValue() As UInt64
     Get
       ' Extract the encoded value
-      Return CType(GetNumericField("ItemNumber", 68, 44, MinItemNumericValue, MaxItemNumericValue), UInt64)
+      Return CType(GetNumericField("ItemNumber", 4, 40, MinItemNumericValue, MaxItemNumericValue), UInt64)
     End Get
   End Property
 
   ' The Process Code Check
   Public Property ProcCodeCheck() As ProcessCodes
     Get
-      Return CType(GetNumericField("ProcCodeCheck", 88, 4, MinProcCode, MaxProcCode), ProcessCodes)
+      Return CType(GetNumericField("ProcCodeCheck", 44, 3, MinProcCode, MaxProcCode), ProcessCodes)
     End Get
     Protected Set(ByVal value As ProcessCodes)
-      SetNumericField("ProcCodeCheck", 104, 4, MinProcCode, MaxProcCode, CByte(value))
+      SetNumericField("ProcCodeCheck", 44, 3, MinProcCode, MaxProcCode, CByte(value))
     End Set
   End Property
 
   ' The Manufacturer Code
   Public Property MfrCode() As Byte
     Get
-      Return CType(GetNumericField("MfrCode", 120, 8, MinMfrCode, MaxMfrCode), Byte)
+      Return CType(GetNumericField("MfrCode", 47, 8, MinMfrCode, MaxMfrCode), Byte)
     End Get
     Set(ByVal value As Byte)
-      SetNumericField("MfrCode", 136, 8, MinMfrCode, MaxMfrCode, value)
+      SetNumericField("MfrCode", 47, 8, MinMfrCode, MaxMfrCode, value)
     End Set
   End Property
 
   ' The Plant Code
   Public Property PlantCode() As Byte
     Get
-      Return CType(GetNumericField("PlantCode", 152, 5, MinPlantCode, MaxPlantCode), Byte)
+      Return CType(GetNumericField("PlantCode", 55, 5, MinPlantCode, MaxPlantCode), Byte)
     End Get
     Set(ByVal value As Byte)
-      SetNumericField("PlantCode", 168, 5, MinPlantCode, MaxPlantCode, value)
+      SetNumericField("PlantCode", 55, 5, MinPlantCode, MaxPlantCode, value)
     End Set
   End Property
 
   ' The Station ID
   Public Property StationId() As Byte
     Get
-      Return CType(GetNumericField("StationId", 184, 5, MinStationId, MaxStationId), Byte)
+      Return CType(GetNumericField("StationId", 60, 5, MinStationId, MaxStationId), Byte)
     End Get
     Set(ByVal value As Byte)
-      SetNumericField("StationId", 200, 5, MinStationId, MaxStationId, value)
+      SetNumericField("StationId", 60, 5, MinStationId, MaxStationId, value)
     End Set
   End Property
 
   ' The Shift Date
   Public Property ShiftDate() As DateTime
     Get
-      Return GetDateField("ShiftDate", 216, 13, AddressOf DecodeShiftDate)
+      Return GetDateField("ShiftDate", 65, 14, AddressOf DecodeShiftDate)
     End Get
     Set(ByVal value As DateTime)
-      SetDateField("ShiftDate", 232, 13, AddressOf EncodeShiftDate, value)
+      SetDateField("ShiftDate", 65, 14, AddressOf EncodeShiftDate, value)
     End Set
   End Property
 
@@ -498,27 +498,27 @@ Imports RenleTro.Utility.ArrayEx
   ' The Shift
   Public Property Shift() As Byte
     Get
-      Return CByte(GetNumericField("Shift", 311, 5, MinShift, MaxShift))
+      Return CByte(GetNumericField("Shift", 79, 2, MinShift, MaxShift))
     End Get
     Set(ByVal value As Byte)
-      SetNumericField("Shift", 316, 5, MinShift, MaxShift, value)
+      SetNumericField("Shift", 79, 2, MinShift, MaxShift, value)
     End Set
   End Property
 
   ' The Serial Number
   Public Property SerialNumber() As UInt16
     Get
-      Return CType(GetNumericField("SerialNumber", 322, 14, MinSerialNumber, MaxSerialNumber), UInt16)
+      Return CType(GetNumericField("SerialNumber", 81, 14, MinSerialNumber, MaxSerialNumber), UInt16)
     End Get
     Set(ByVal value As UInt16)
-      SetNumericField("SerialNumber", 336, 14, MinSerialNumber, MaxSerialNumber, value)
+      SetNumericField("SerialNumber", 81, 14, MinSerialNumber, MaxSerialNumber, value)
     End Set
   End Property
 
   ' The middle item number plus serial number fields extracted as a single field
   Public ReadOnly Property UniqueId() As UInt64
     Get
-      Return GetNumericField("UniqueID", 349, 19)
+      Return GetNumericField("UniqueID", 79, 16)
     End Get
   End Property
 
@@ -644,42 +644,42 @@ Imports RenleTro.Utility.ArrayEx
   Public Overloads Function IsValid() As Boolean
     Dim valid As Boolean = True
 
-    valid = IsNumericFieldValid("ProcCode", 0, 4, MinProcCode, MaxProcCode)
+    valid = IsNumericFieldValid("ProcCode", 0, 3, MinProcCode, MaxProcCode)
 
     If valid Then
-      ' The whole 56-bit item field is read raw, then checked for an alpha code of 0 or 1 and a
+      ' The whole 41-bit item field is read raw, then checked for an alpha code of 0 or 1 and a
       ' numeric part no larger than twelve nines.
-      valid = IsItemNumberValid(GetNumericField("ItemNumber", 32, 56))
+      valid = IsItemNumberValid(GetNumericField("ItemNumber", 3, 41))
     End If
 
     If valid Then
-      valid = IsNumericFieldValid("ProcCodeCheck", 88, 4, MinProcCode, MaxProcCode)
+      valid = IsNumericFieldValid("ProcCodeCheck", 44, 3, MinProcCode, MaxProcCode)
     End If
 
     If valid Then
-      valid = IsNumericFieldValid("MfrCode", 120, 8, MinMfrCode, MaxMfrCode)
+      valid = IsNumericFieldValid("MfrCode", 47, 8, MinMfrCode, MaxMfrCode)
     End If
 
     If valid Then
-      valid = IsNumericFieldValid("PlantCode", 152, 5, MinPlantCode, MaxPlantCode)
+      valid = IsNumericFieldValid("PlantCode", 55, 5, MinPlantCode, MaxPlantCode)
     End If
 
     If valid Then
-      valid = IsNumericFieldValid("StationId", 184, 5, MinStationId, MaxStationId)
+      valid = IsNumericFieldValid("StationId", 60, 5, MinStationId, MaxStationId)
     End If
 
     If valid Then
-      ' A 13-bit read is at most 8191, so CUShort cannot overflow. Day and range checks happen
+      ' A 14-bit read is at most 16383, so CUShort cannot overflow. Day and range checks happen
       ' inside DecodeShiftDate.
-      valid = IsShiftDateValid(CUShort(GetNumericField("ShiftDate", 216, 13)))
+      valid = IsShiftDateValid(CUShort(GetNumericField("ShiftDate", 65, 14)))
     End If
 
     If valid Then
-      valid = IsNumericFieldValid("Shift", 311, 5, MinShift, MaxShift)
+      valid = IsNumericFieldValid("Shift", 79, 2, MinShift, MaxShift)
     End If
 
     If valid Then
-      valid = IsNumericFieldValid("SerialNumber", 322, 14, MinSerialNumber, MaxSerialNumber)
+      valid = IsNumericFieldValid("SerialNumber", 81, 14, MinSerialNumber, MaxSerialNumber)
     End If
 
     Return valid
@@ -1006,14 +1006,14 @@ Imports RenleTro.Utility.ArrayEx
   End Sub
 
   ''' <summary>
-  ''' Layout: the alpha code value sits from bit 44 upward and the numeric part in the low 44
-  ''' bits. X1234567 is (1 &lt;&lt; 44) Or 1234567 = 17592187278983.
+  ''' Layout: the alpha code value sits at bit 40 and the numeric part in the low 40 bits.
+  ''' X1234567 is (1 &lt;&lt; 40) Or 1234567 = 1099512862343.
   ''' </summary>
   Protected Shared Function IsItemNumberValid(ByVal EncodedItemNumber As UInt64) As Boolean
     Dim isValid As Boolean = True
 
     ' Test the item alpha code value
-    Dim itemAlphaCodeValue As Byte = (EncodedItemNumber >> 44) And &HF
+    Dim itemAlphaCodeValue As Byte = (EncodedItemNumber >> 40) And &HF
     Dim itemAlphaCode As Char
     Select Case itemAlphaCodeValue
       Case &H0 : itemAlphaCode = "W"c
@@ -1024,8 +1024,8 @@ Imports RenleTro.Utility.ArrayEx
     End Select
 
     ' Test item numeric value range.
-    Dim itemNumericValue As UInt64 = EncodedItemNumber And &HFFFFFFFFFFF
-    ' The 44 low bits can hold up to 17592186044415, so anything above twelve nines is rejected.
+    Dim itemNumericValue As UInt64 = EncodedItemNumber And &HFFFFFFFFFF
+    ' The 40 low bits can hold up to 1099511627775, so anything above twelve nines is rejected.
     If (itemNumericValue < 0 Or 999999999999 < itemNumericValue) Then
       isValid = False
     End If
@@ -1036,7 +1036,7 @@ Imports RenleTro.Utility.ArrayEx
 
   ''' <summary>
   ''' The total length, including the W or X prefix, must be 7 to 13 characters. W maps to 0 and X
-  ''' to 1, placed above bit 44.
+  ''' to 1, placed at bit 40.
   ''' </summary>
   Protected Shared Function EncodeItemNumber(ByVal ItemNumber As String) As UInt64
     If ItemNumber.Length < 7 Then
@@ -1083,7 +1083,7 @@ Imports RenleTro.Utility.ArrayEx
     End If
 
     ' COMPOSE THE ENCODING
-    bits = (CType(groupNumericValue, ULong) << 44) Or enc
+    bits = (CType(groupNumericValue, ULong) << 40) Or enc
 
     ' Return the results of the encoding process.
     Return bits
@@ -1091,7 +1091,7 @@ Imports RenleTro.Utility.ArrayEx
 
   Protected Shared Function DecodeItemNumber(ByVal EncodedItemNumber As UInt64) As String
     Dim alphaCode As Char
-    Dim alphaCodeValue As Byte = (EncodedItemNumber >> 44) And &HF
+    Dim alphaCodeValue As Byte = (EncodedItemNumber >> 40) And &HF
     Select Case alphaCodeValue
       Case &H0 : alphaCode = "W"c
       Case &H1 : alphaCode = "X"c
@@ -1100,7 +1100,7 @@ Imports RenleTro.Utility.ArrayEx
     End Select
 
     Dim result As String
-    Dim enc As UInt64 = EncodedItemNumber And &HFFFFFFFFFFF
+    Dim enc As UInt64 = EncodedItemNumber And &HFFFFFFFFFF
     If enc < 0 Or 999999999999 < enc Then
       Throw New EPCFieldInvalidException(EncodingScheme, "Item Number", EncodedItemNumber, "Item Number numeric value is out of range.")
     End If

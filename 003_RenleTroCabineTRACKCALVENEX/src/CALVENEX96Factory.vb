@@ -50,20 +50,20 @@ Public Class CALVENEX96Factory
     End Function 'IsValidAFI
 
     Public Overrides Function IsValidTagEncoding(ByVal Uri As String) As Boolean
-        ' Matches only the end of the URI, and ignores case.
-        Return Uri.EndsWith(Tags.Type06B.TagEncoding, System.StringComparison.OrdinalIgnoreCase)
+        ' Matches the start of the URI, and ignores case.
+        Return Uri.StartsWith(CALVENEX96.UriRegexPatternPrefix, System.StringComparison.OrdinalIgnoreCase)
     End Function 'IsValidTagEncoding
 
     Public Overrides Function Create(ByVal Gen2PC As UInt16, ByVal EPCData() As UInt16) As TDS.NonEPCTag
-        Return ImplCALVENEX(Me, TDS.OID.ManufacturerId.CALVENEX, Gen2PC, EPCData)
+        Return Create(CALVENEX96.NumBits, Gen2PC, EPCData)
     End Function 'Create
 
     Public Overrides Function Create(ByVal NumBits As Int32, ByVal Gen2PC As UInt16, ByVal EPCData() As UInt16) As TDS.NonEPCTag
         ' Rejects unsuitable protocol control words before any tag is built, and returns Nothing
-        ' for them, the same as for a tag that fails Validate.
+        ' for them, the same as for a tag that fails IsValid.
         If Not Gen2Tag.Gen2PCValidForType(Gen2PC) Then Return Nothing
-        Dim ret As CALVENEX96 = CALVENEX96.Create(Gen2PC, EPCData)
-        If Not ret.Validate() Then ret = Nothing
+        Dim ret As CALVENEX96 = New CALVENEX96(Gen2PC, EPCData)
+        If Not ret.IsValid() Then ret = Nothing
         Return ret
     End Function 'Create
 

@@ -281,7 +281,7 @@ Public Class CALVENEXBayTag
 
     Public Overrides Function GetEncodingString() As String
 
-        Const Encoding As String = "Aisle: {0}, Section: {1}, Bay: {2}, Shelf: {3}, Slot: {4}, AntConfig: {5}"
+        Const Encoding As String = "{0}.{1}.{2}.{3}.{4:00}.{5:00}.{6:000}.{7:000}"
 
         Return String.Format(Encoding, _
                              Me.Header, _
@@ -334,8 +334,8 @@ Public Class CALVENEXBayTag
 
         'First perform checks that are applicable to underlying bits
 
-        If ChecksOut Then ChecksOut = Me.CheckPropertyNumericRange("Header", 0, 8, CALVENEXBayTag.MinHeaderValue, CALVENEXBayTag.MaxHeaderValue)
-        If ChecksOut Then ChecksOut = Me.CheckPropertyNumericRange("SubHeader", 8, 8, CALVENEXBayTag.MinSubHeaderValue, CALVENEXBayTag.MaxSubHeaderValue)
+        If ChecksOut Then ChecksOut = Me.CheckPropertyNumericRange("Header", 0, 14, CALVENEXBayTag.MinHeaderValue, CALVENEXBayTag.MaxHeaderValue)
+        If ChecksOut Then ChecksOut = Me.CheckPropertyNumericRange("SubHeader", 14, 2, CALVENEXBayTag.MinSubHeaderValue, CALVENEXBayTag.MaxSubHeaderValue)
 
         'Also validate the raw numeric assigned to the string fields
 
@@ -475,11 +475,7 @@ Public Class CALVENEXBayTag
 
             Dim Warehouse As String
 
-            Dim WarehouseNumeric As Byte
-
             Dim Aisle As String
-
-            Dim AisleNumeric As Byte
 
             Dim Bay As Byte
 
@@ -494,11 +490,8 @@ Public Class CALVENEXBayTag
             rhs = Uri.Split(Strings.SchemeSpecificPartsDelimiter)
             lhs = rhs(Parsing.SchemeSpecificPartFilterValueSection).Split(Strings.FilterValueSectionElementsDelimiter)
 
-            WarehouseNumeric = CByte(lhs(Parsing.BayTagWarehouseSectionIndex))
-            AisleNumeric = CByte(lhs(Parsing.BayTagAisleSectionIndex))
-
-            Warehouse = lhs(Parsing.BayTagWarehouseSectionIndex + 3)
-            Aisle = lhs(Parsing.BayTagAisleSectionIndex + 3)
+            Warehouse = lhs(Parsing.BayTagWarehouseSectionIndex)
+            Aisle = lhs(Parsing.BayTagAisleSectionIndex)
 
             ' Numeric elements are parsed as decimal text, e.g. "05" gives 5 and "034" gives
             ' 34.

@@ -53,6 +53,6 @@ Public Class CALVENEXBayTagFactory
     End Function
 
     Public Overrides Function ParseTagEncodingUri(ByVal Uri As String) As NonEPCTag
-        Return CALVENEXBayTag.Parse(Uri)
+        Return CALVENEXBayTag.ParseTagEncodingURI(Uri)
     End Function
 End Class

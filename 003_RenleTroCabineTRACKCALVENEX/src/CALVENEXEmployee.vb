@@ -153,7 +153,7 @@ Public Class CALVENEXEmployee
         '
         ' This does NOT need a CompanyPrefix or an ObjectReference.
         '
-        MyBase.New(MelleLioTag.EncodingLength, MelleLioTag.HEADER_CALVENEX_EMP_ID, MelleLioTag.SubHeader_None, MelleLioTag.Filter_CALVENEX_Value_None)
+        MyBase.New(NumBits, MelleLioTag.HEADER_CALVENEX_EMP_ID, MinHeaderValue, MinSubHeaderValue)
         ' Assigning through the property runs EncodeBadgeId, so an invalid ID makes this
         ' constructor throw TagFieldValueException after the base fields are already set.
         Me.BadgeId = EmployeeBadgeId
@@ -230,12 +230,12 @@ Public Class CALVENEXEmployee
             ' Passes DecodeBadgeId as the converter for the stored number. A stored value that
             ' does not decode to one to eight of 0-9/A-Z makes this getter throw, and so does
             ' anything that reads BadgeId, such as GetEncodingString.
-            Return Me.GetFieldValueAsString("BadgeId", MelleLioTag.SubHeader_None, MelleLioTag.Filter_CALVENEX_Value_None, AddressOf CALVENEXEmployee.DecodeBadgeId)
+            Return Me.GetFieldValueAsString("BadgeId", 16, 64, AddressOf CALVENEXEmployee.DecodeBadgeId)
         End Get
         Set(ByVal value As String)
             ' Passes EncodeBadgeId as the converter. All string checks happen in that method,
             ' so a bad ID throws TagFieldValueException and does not store a value.
-            Me.SetFieldValueAsString("BadgeId", MelleLioTag.SubHeader_None, MelleLioTag.Filter_CALVENEX_Value_None, AddressOf CALVENEXEmployee.EncodeBadgeId, value)
+            Me.SetFieldValueAsString("BadgeId", 16, 64, AddressOf CALVENEXEmployee.EncodeBadgeId, value)
         End Set
     End Property
 
@@ -320,7 +320,7 @@ Public Class CALVENEXEmployee
         '
         ' Validate the EPC properties ...
         '
-        outcome = Me.CheckFieldAndSetFlag("Header", MelleLioTag.SubHeader_None, MelleLioTag.Filter_CALVENEX_Value_None, _
+        outcome = Me.CheckFieldAndSetFlag("Header", 0, 14, _
                                           MinHeaderValue, MaxHeaderValue)
 
         ' Each step runs only if all earlier ones passed. After a failure, the fields that
@@ -328,7 +328,7 @@ Public Class CALVENEXEmployee
         If (outcome) Then
             ' FieldA must fall in MinSubHeaderValue..MaxSubHeaderValue, which means it must
             ' equal 1.
-            outcome = Me.CheckFieldAndSetFlag("FieldA", MelleLioTag.SubHeader_None, MelleLioTag.Filter_CALVENEX_Value_None, _
+            outcome = Me.CheckFieldAndSetFlag("FieldA", 14, 2, _
                                               MinSubHeaderValue, MaxSubHeaderValue)
         End If
 
@@ -336,13 +336,13 @@ Public Class CALVENEXEmployee
         If (outcome) Then
             ' Checks the raw stored number rather than the BadgeId property, so a bad value
             ' gives False here instead of the exception the getter would throw.
-            outcome = CALVENEXEmployee.IsBadgeIdValid(Me.GetFieldValue("BadgeId", MelleLioTag.SubHeader_None, MelleLioTag.Filter_CALVENEX_Value_None))
+            outcome = CALVENEXEmployee.IsBadgeIdValid(Me.GetFieldValue("BadgeId", 16, 64))
         End If
 
         ' FieldB is checked last.
         If (outcome) Then
             ' FieldB is bounded by the Reserved_CALVENEX_FieldB limits.
-            outcome = Me.CheckFieldAndSetFlag("FieldB", MelleLioTag.SubHeader_None, MelleLioTag.Filter_CALVENEX_Value_None, _
+            outcome = Me.CheckFieldAndSetFlag("FieldB", 80, 16, _
                                               Reserved_CALVENEX_FieldB_MinNumericValue, Reserved_CALVENEX_FieldB_MaxNumericValue)
         End If
 
@@ -373,7 +373,7 @@ Public Class CALVENEXEmployee
     ''' <remarks>This returns an actual class instance of 
     ''' the current class, if successful. If the given array does not contain
     ''' values that are in the proper range, then NOTHING is returned.</remarks>
-    Public Shared Function TryConvertTagDataToCALVENEXEmployee(ByVal Data() As UInt16) As CALVENEXEmployee
+    Public Overloads Shared Function TryConvertTagDataToCALVENEXEmployee(ByVal Data() As UInt16) As CALVENEXEmployee
         '
         ' Try to ensure we have an array to work with.
         '
@@ -507,12 +507,11 @@ Public Class CALVENEXEmployee
         ' return.
         Try
 
-            ' Builds one text line for EPCEncoding.TryParse: the PC in default decimal format
-            ' (an empty format string acts as "G"), then TDSUtils.PcBitIdentifier, then the
-            ' EPC words rendered by ArrayEx.AsString with empty separator arguments.
-            Dim srcLine As String = String.Concat(Gen2PC.ToString(""), _
+            ' Builds one tag hex line for EPCEncoding.TryParse: the PC as four hex digits, then
+            ' TDSUtils.PcBitIdentifier, then each EPC word as four hex digits.
+            Dim srcLine As String = String.Concat(Gen2PC.ToString("X4"), _
                                                   TDSUtils.PcBitIdentifier, _
-                                                  ArrayEx.AsString(Of UInt16)(EPCData, "", ""))
+                                                  ArrayEx.AsString(Of UInt16)(EPCData, "X4", ""))
 
             ' Starts as Nothing, so if TryParse assigns nothing the method returns Nothing.
             Dim tEnc As EPCEncoding = Nothing

@@ -42,7 +42,7 @@ Public Class CALVENEXEmployeeFactory
 #Region " Inherited methods "
     Public Overrides Function IsValidAFI(ByVal AFI As Byte) As Boolean
         Select Case AFI
-            Case 2000 + 8
+            Case MelleLio.MelleLioTag.HEADER_CALVENEX_EMP_ID
                 Return True
             Case Else
                 Return False
@@ -51,7 +51,7 @@ Public Class CALVENEXEmployeeFactory
 
     Public Overrides Function IsValidTagEncoding(ByVal Uri As String) As Boolean
         ' Case-sensitive prefix test; a Nothing Uri throws NullReferenceException.
-        Return Uri.StartsWith("urn:cta:")
+        Return Uri.StartsWith(CALVENEXEmployee.UriRegexPatternPrefix)
     End Function
 
     Public Overrides Function Create(ByVal Gen2PC As UInt16, ByVal EPCData As UInt16()) As NonEPCTag

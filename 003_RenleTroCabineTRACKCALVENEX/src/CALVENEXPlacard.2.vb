@@ -43,12 +43,12 @@ Public Class CALVENEXPlacardFactory
 
     Public Overrides Function IsValidAFI(ByVal AFI As Byte) As Boolean
 
-        ' The result is mEnableDualTagAccessFIDRanges in every case, whatever the AFI value.
+        ' The placard AFI is taken; the high-memory AFI only when dual tag access is enabled.
         Select Case AFI
             Case RFID.EPCglobal.TDS.NonEPCTag.AFINonEPCTagHighMemory
                 Return mEnableDualTagAccessFIDRanges
             Case Else
-                Return mEnableDualTagAccessFIDRanges
+                Return (AFI = CALVENEXPlacard.DefaultGen2AFIValue)
         End Select
 
     End Function
@@ -60,7 +60,7 @@ Public Class CALVENEXPlacardFactory
     End Function
 
     Public Overrides Function Create(ByVal Gen2PC As UInt16, ByVal EPCData() As UInt16) As TDS.NonEPCTag
-        Return [Create](TDS.NonEPCTag.AFIAWCSmartLabel, Gen2PC, EPCData)
+        Return [Create](CALVENEXPlacard.NumBits, Gen2PC, EPCData)
     End Function
 
     ''' <summary>
@@ -90,5 +90,42 @@ Public Class CALVENEXPlacardFactory
     End Function
 
 #End Region ' Instance Methods
+
+End Class
+
+Partial Public Class CALVENEXPlacard
+
+    ''' <summary>The AFI of a placard's PC word (DefaultPC &amp;H3107).</summary>
+    Public Const DefaultGen2AFIValue As Byte = &H7
+
+    Public Const UriCALVENEXSmartLabelPrefix As String = UriRegexPatternPrefix
+
+    Protected Const UriRegexPatternColorCode As String = RegexPatternColorCode
+
+    ''' <summary>Bit positions in the EPC words: header bits 0-13, subheader 14-15, colour code 16-47 (two words).</summary>
+    Protected Enum WorkingBits
+        Header = 0
+        SubHeader = 14
+        Start = 16
+        ColorCode = 16
+        ColorCodeWordsNeeded = 2
+        ColorCodeEndBitIndex = 47
+    End Enum
+
+    Public Enum TagPart
+        ColorCode
+    End Enum
+
+    Public ReadOnly Property SuperHeader() As Byte
+        Get
+            Return Me.SubHeader
+        End Get
+    End Property
+
+    Public ReadOnly Property ColorCodeRef() As String
+        Get
+            Return Me.ColorCode
+        End Get
+    End Property
 
 End Class

@@ -732,7 +732,7 @@ Partial Public Class CALVENEXPlacard
             valid =
                 TestValueForValidity(GetType(UInteger),
                                      NameOf(WorkingBits.ColorCode),
-                                     Me.ColorCode,
+                                     EncodeColorCode(Me.ColorCode),
                                      CALVENEXPlacard.MinColorCodeNumericValue,
                                      CALVENEXPlacard.MaxColorCodeNumericValue)
         End If

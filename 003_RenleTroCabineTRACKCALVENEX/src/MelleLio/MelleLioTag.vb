@@ -35,6 +35,19 @@ Namespace MelleLio
         ''' </summary>
         Protected MustOverride ReadOnly Property _UriTagType() As String
 
+        ''' <summary>The EPC words of a 96-bit MelleLio tag, and the same with the PC word.</summary>
+        Public Const EncodingLength As Integer = 6
+        Public Const MaxEncodingLength As Integer = 7
+        ''' <summary>The AFI of an employee badge's PC word (DefaultPC &amp;H3107).</summary>
+        Public Const HEADER_CALVENEX_EMP_ID As Byte = &H7
+        ''' <summary>The employee tag's reserved last word stays zero.</summary>
+        Public Const Reserved_CALVENEX_FieldB_MinNumericValue As ULong = 0UL
+        Public Const Reserved_CALVENEX_FieldB_MaxNumericValue As ULong = 0UL
+        ''' <summary>A badge ID is 8 ASCII bytes in a 64-bit field, left-padded with ZERO_CHAR.</summary>
+        Public Const EmployeeBadgeIdEncoderMask As ULong = &HFFFFFFFFFFFFFFFFUL
+        Public Shared ReadOnly URI_GRAPHIC_CHARSET As System.Text.Encoding = System.Text.Encoding.ASCII
+        Public Const ZERO_CHAR As Char = ChrW(0)
+
 
 #Region "Constructor"
         Protected Sub New()
@@ -110,6 +123,41 @@ Namespace MelleLio
             End Get
         End Property
 
+        ''' <summary>The first two parts of an employee URI body: Header and SubHeader.</summary>
+        Protected ReadOnly Property Reserved_CALVENEX_ProjectId() As Byte
+            Get
+                Return Me.Header
+            End Get
+        End Property
+
+        Protected Function GetIdTagSchemeAndType() As Byte
+            Return Me.SubHeader
+        End Function
+
+#End Region
+
+#Region "Decoding through the registered factories"
+
+        Public Shared Function FromTagHex(ByVal HexString As String) As MelleLioTag
+            Return TryCast(TryGetTagFromTagEncodingHex(HexString), MelleLioTag)
+        End Function
+
+        Public Shared Function FromRawUri(ByVal RawURI As String) As MelleLioTag
+            Return TryCast(TryGetTagFromRawURI(RawURI), MelleLioTag)
+        End Function
+
+        Public Shared Function TryConvertTagDataToMelleLioTag(ByVal Gen2PC As UInt16, ByVal EPCData As UInt16()) As MelleLioTag
+            Return TryCast(GenerateTagFromData(Gen2PC, EPCData), MelleLioTag)
+        End Function
+
+        Public Shared Function TryConvertRawURIToMelleLioTag(ByVal RawURI As String) As MelleLioTag
+            Return FromRawUri(RawURI)
+        End Function
+
+        Public Shared Function TryConvertTagHexToMelleLioTag(ByVal HexString As String) As MelleLioTag
+            Return FromTagHex(HexString)
+        End Function
+
 #End Region
 
 #Region "Constructor Helper Methods"
@@ -148,7 +196,7 @@ Namespace MelleLio
         ''' assignment to element 0 throws. Header &amp;H48 with SubHeader 3 gives a first word of
         ''' &amp;H123.
         ''' </summary>
-        Protected Shared Function CreateEPCDataArray(ByVal NumWords As Integer, ByVal Header As Byte, ByVal SubHeader As Byte) As UInt16()
+        Protected Overloads Shared Function CreateEPCDataArray(ByVal NumWords As Integer, ByVal Header As Byte, ByVal SubHeader As Byte) As UInt16()
 
             'Create the data payload array (Basically just dropping out the EPC-length component)
             Dim PayloadArray(NumWords - 1) As UInt16
