@@ -36,7 +36,7 @@ Public Class ServiceManager
 
     Public ReadOnly Property WebServerLink As String
         Get
-            Return mWebServer.Link.ToString
+            Return mWebServer.ServerUri.ToString
         End Get
     End Property
 
@@ -82,12 +82,19 @@ Public Class ServiceManager
         End Get
     End Property
 
+    Protected Shared ReadOnly mInstance As New ServiceManager
+
+    Public Shared Function GetInstance() As ServiceManager
+        Return mInstance
+    End Function
+
     Public Event ReceivedXmlRequest As ReceivedXmlRequestDelegate
 
     Public Event SendingXmlResponse As SendingXmlResponseDelegate
 
     Protected Overrides Sub ThreadMain()
         Logger.InitThread(Me)
+        InitManager()
 
         ' Only TerminateEvent is waited on, so WaitAny returns either on termination or after
         ' WakeUpInterval_ms (100 ms).
@@ -119,6 +126,7 @@ Public Class ServiceManager
             End Try
         Loop Until (exitThread)
 
+        ShutdownManager()
         Logger.ExitThread(Me)
     End Sub
 
@@ -140,6 +148,12 @@ Public Class ServiceManager
 
     Protected Sub InitManager()
         Try
+            ' Registered before any reader starts reporting tags.
+            CALVENEX96Factory.Register()
+            CALVENEXBayTagFactory.Register()
+            CALVENEXEmployeeFactory.Register()
+            CALVENEXPlacardFactory.Register()
+
             'Load The Configuration File
             Logger.Log(LogLevel.INFO, "Reading Service Configuration File.")
 
@@ -168,16 +182,16 @@ Public Class ServiceManager
             mWebServer = New WebServer(mConfiguration.WebServicePort)
             ' The status page files are served from the html folder under the versioned data
             ' path.
-            mWebServer.AddRoot(IO.Path.Combine(ServiceManager.AppDataPath, "html"))
+            mWebServer.WebRootPath = IO.Path.Combine(ServiceManager.AppDataPath, "html")
             mWebServer.AddExtension("ssi")
             ' The XML server must exist before the web server registers it as a handler, so
             ' the XML server is created first.
-            mWebServer.RegisterHandler(mXmlServer)
+            mWebServer.XmlServer = mXmlServer
 
             'Register the SSI functions used for the status page in the Web Server
-            mWebServer.RegisterSSIExecMethod("GetSiteLicenseId", AddressOf SSIMethod_GetSiteLicenseId)
-            mWebServer.RegisterSSIExecMethod("GetReaderStatusTableEntries", AddressOf SSIMethod_GetReaderStatusTableEntries)
-            mWebServer.RegisterSSIExecMethod("GetMessageHistoryTableEntries", AddressOf SSIMethod_GetMessageHistoryTableEntries)
+            mWebServer.AddSSIExecMethod("GetSiteLicenseId", AddressOf SSIMethod_GetSiteLicenseId)
+            mWebServer.AddSSIExecMethod("GetReaderStatusTableEntries", AddressOf SSIMethod_GetReaderStatusTableEntries)
+            mWebServer.AddSSIExecMethod("GetMessageHistoryTableEntries", AddressOf SSIMethod_GetMessageHistoryTableEntries)
 
             'Start the Web Server
             mWebServer.Start()
@@ -209,7 +223,7 @@ Public Class ServiceManager
             ' response text rather than a stale value.
             RspXmlText = Nothing
 
-            Dim Req As XmlRequest = TryCast(Deserialize(ReqXmlText), XmlRequest)
+            Dim Req As XmlRequest = TryCast(XmlMessage.TryXmlDeserialize(ReqXmlText), XmlRequest)
             Dim Rsp As XmlResponse = Nothing
 
             If (Req IsNot Nothing) Then
@@ -242,7 +256,7 @@ Public Class ServiceManager
                            ClientId, Rsp.ErrMsg)
             End If
 
-            RspXmlText = Rsp.Serialize()
+            RspXmlText = Rsp.XmlSerialize()
         Catch ex As Exception
             Logger.Log(LogLevel.FATAL,
                        "Error activating the Xml Server's XmlRequest event: {0}",
@@ -286,6 +300,10 @@ Public Class ServiceManager
             Return ProcessInvalidRequest(String.Format("Exception encountered while processing the request: {0}",
                                                        Req.ToString))
         End Try
+    End Function
+
+    Protected Function ProcessInvalidRequest(ErrMsg As String) As XmlResponse
+        Return New ErrorResponse(ErrMsg)
     End Function
 
     Protected Function FindReader(ReaderName As String) As Reader
@@ -800,7 +818,7 @@ Public Class ServiceManager
                                           MsgDir,
                                           DateAndTime.Now.ToString("hh:mm:ss MM/dd/yyyy"),
                                           ClientId,
-                                          Msg.Serialize()))
+                                          Msg.XmlSerialize()))
         End SyncLock
     End Sub
 

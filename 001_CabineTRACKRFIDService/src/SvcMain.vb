@@ -7,6 +7,7 @@ Public Class SvcMain
     Inherits System.ServiceProcess.ServiceBase
 
     Private components As System.ComponentModel.IContainer
+    Protected Const RFIDSvc_EventLogName As String = "CabineTRACK"
     Protected mServiceMgr As ServiceManager
 
     Public Sub New()

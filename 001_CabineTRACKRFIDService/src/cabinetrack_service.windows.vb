@@ -54,6 +54,14 @@ Public Class WebServer
 		mSSIExecMethods.Add(ExecMethodName, ExecMethod)
 	End Sub
 
+	Protected mSSIExtensions As New List(Of String) From {".shtml", ".html"}
+	''' <summary>
+	''' Pages with this extension (given without its dot) also get directive expansion.
+	''' </summary>
+	Public Sub AddExtension(Extension As String)
+		mSSIExtensions.Add("." & LCase(Extension))
+	End Sub
+
 	Public Sub New()
 		Me.New(80)
 	End Sub
@@ -162,7 +170,7 @@ Public Class WebServer
 			If System.Net.WebUtility.UrlDecode(
 				Request.HttpFile) = "" Then
 				If (mXmlServer IsNot Nothing) Then
-					mXmlServer.ProcessMethodPostRequest(client, Request)
+					mXmlServer.ProcessPostRequest(client, Request)
 				Else
 					Throw New Exception(
 					 "XML Server not defined"
@@ -193,12 +201,12 @@ Public Class WebServer
 		)
 		Dim x As String = IO.Path.GetExtension(RelPath)
 
-		Request.Response.ContentType = MimeTypes.GetMimeType(x)
+		Request.Response.ContentType = ContentTypes.GetExtensionType(x)
 
-		' Only .html and .shtml pages get directive expansion. Everything else is streamed
-		' unchanged.
-		Select Case LCase(x)
-			Case ".shtml", ".html"
+		' Only pages with an SSI extension (.html, .shtml and those added by AddExtension) get
+		' directive expansion. Everything else is streamed unchanged.
+		Select Case True
+			Case mSSIExtensions.Contains(LCase(x))
 				Dim headersSent As Boolean = Request.Response.SendHeaders()
 				Dim writer As New IO.StreamWriter(
 		Request.Response.OpenHttpStream()
@@ -230,8 +238,10 @@ Public Class WebServer
 
 	Private Function ReplaceSSI(m As Text.RegularExpressions.Match) As String
 		Dim cmd As String = m.Groups("cmd").Value
-		Dim x As String = m.Groups("cmd").Value
-		Dim args As String = m.Groups("args").Value
+		' args holds "cmd=<name>": x is its key with the "=", args the name.
+		Dim kv() As String = m.Groups("args").Value.Split(New Char() {"="c}, 2)
+		Dim x As String = kv(0).Trim & If(kv.Length > 1, "=", "")
+		Dim args As String = If(kv.Length > 1, kv(1).Trim, "")
 		Select Case LCase(cmd)
 			Case "exec"
 				' cmd=<foo>
