@@ -138,6 +138,42 @@ Public Class ServiceTests
         Assert.Equal("a <b>known</b> b" & vbLf & "<!--#exec cmd=Unknown -->", page)
     End Sub
 
+    Private Shared Function RawGet(Port As Integer, Path As String) As String
+        Using c As New Sockets.TcpClient("127.0.0.1", Port)
+            Dim b = Text.Encoding.ASCII.GetBytes("GET " & Path & " HTTP/1.1" & vbCrLf & "Host: x" & vbCrLf & vbCrLf)
+            c.GetStream().Write(b, 0, b.Length)
+            Return New StreamReader(c.GetStream()).ReadToEnd()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub StatusPageExpandsItsDirectivesAndServesOnlyFilesUnderTheWebRoot()
+        Dim root = Path.Combine(Path.GetTempPath(), "web-" & Guid.NewGuid.ToString("N"))
+        Directory.CreateDirectory(Path.Combine(root, "html"))
+        IO.File.WriteAllText(Path.Combine(root, "html", "site.css"), "body{}")
+        IO.File.WriteAllText(Path.Combine(root, "secret.txt"), "secret")
+        Dim ws As New WebServer(14292) With {.WebRootPath = Path.Combine(root, "html")}
+        ws.AddSSIExecMethod("GetSiteLicenseId", Function() "N/A")
+        ws.AddSSIExecMethod("GetReaderStatusTableEntries", Function() "<tr><td>R0</td></tr>")
+        ws.AddSSIExecMethod("GetMessageHistoryTableEntries", Function() "<tr><td>history</td></tr>")
+        ws.Start()
+        Try
+            Dim page = RawGet(14292, "/")
+            Assert.StartsWith("HTTP/1.1 200", page)
+            Assert.Contains("N/A", page)
+            Assert.Contains("<tr><td>R0</td></tr>", page)
+            Assert.Contains("<tr><td>history</td></tr>", page)
+            Assert.DoesNotContain("<!--#exec", page)
+            Dim css = RawGet(14292, "/site.css")
+            Assert.Contains("Content-Type: text/css", css)
+            Assert.EndsWith("body{}", css)
+            Assert.StartsWith("HTTP/1.1 404", RawGet(14292, "/../secret.txt"))
+        Finally
+            ws.Stop()
+            Directory.Delete(root, True)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub AMissingConfigurationIsCreatedWithDefaultsAndAnUnreadableOneFails()
         Dim dir = Path.Combine(Path.GetTempPath(), "svc-" & Guid.NewGuid.ToString("N"))
