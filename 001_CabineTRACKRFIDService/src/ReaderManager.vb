@@ -33,17 +33,9 @@ Public Class ReaderManager
         Next
     End Sub
 
-    ''' <summary>
-    ''' Signals every reader first, then waits for each within what is left of Timeout_ms.
-    ''' </summary>
     Public Sub [Stop](Timeout_ms As Integer)
-        Dim Deadline As Date = Date.Now.AddMilliseconds(Timeout_ms)
-
         For Each Rdr As Reader In mReaders.Values
-            Rdr.Stop(0)
-        Next
-        For Each Rdr As Reader In mReaders.Values
-            Rdr.Stop(CInt((Deadline - Date.Now).TotalMilliseconds))
+            Rdr.Stop(Timeout_ms)
         Next
     End Sub
 

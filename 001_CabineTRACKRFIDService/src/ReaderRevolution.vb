@@ -1134,16 +1134,16 @@ Partial Public Class ReaderRevolution
     ''' </summary>
     ''' <remarks></remarks>
     Protected Overrides Sub ThreadMain()
-        ' Order matters: WaitAny reports the lowest signalled index, so StopEvent wins over
+        ' Order matters: WaitAny reports the lowest signalled index, so TerminateEvent wins over
         ' queued work when both are set.
-        Dim waitHandles As WaitHandle() = {StopEvent, mQueue.ReadSignal, mNewCommand}
+        Dim waitHandles As WaitHandle() = {TerminateEvent, mQueue.ReadSignal, mNewCommand}
         Dim exitLoop As Boolean = False
         Dim signal As Int32 = WaitHandle.WaitTimeout
         Do
             Try
                 ' This is checked first on every pass, so a stop is honoured before more
                 ' commands run. Specs are deleted while the connection is still open.
-                If StopEvent.WaitOne(0, False) Then ' exiting
+                If TerminateEvent.WaitOne(0, False) Then ' exiting
                     Dim stopped As Boolean = StopROSpec()
                     mContinuousInventory = False
                     mWriting = False

@@ -81,14 +81,14 @@ Public Class WebServer
 	 )
 		MyBase.OnValidRequestReceived(Client, Request)
 		' Now handle the request...
-		Dim x As String = Request.HttpVerb
+		Dim x As String = Request.Method
 		If x = "GET" Then
 			ProcessGetRequest(Client, Request)
 		ElseIf x = "POST" Then
 			ProcessPostRequest(Client, Request)
 		Else
 			' Other verbs are only logged; no response is written here.
-			Logger.Log(LogLevel.Warning, "Invalid request received: {0}", Request.HttpVerb)
+			Logger.Log(LogLevel.Warning, "Invalid request received: {0}", Request.Method)
 		End If
 	End Sub
 

@@ -157,7 +157,7 @@ Public Class HttpClient : Inherits MarshalByRefObject : Implements IDisposable
             Try
               mServer.DispatchRequest(Me, mRequest)
             Catch hre As HttpRequestException
-              mRequest.ResponseHeader.StatusCode = hre.StatusCode
+              mRequest.Response.StatusCode = hre.StatusCode
               If hre.StatusCode = "" Then
                 mServer.RaiseError(hre.Message)
               End If

@@ -42,18 +42,6 @@ Public Class HttpRequest : Implements IDisposable
 		End Get
 	End Property
 
-	Public ReadOnly Property HttpVerb As String
-		Get
-			Return mMethod
-		End Get
-	End Property
-
-	Public ReadOnly Property RequestType As String
-		Get
-			Return mMethod
-		End Get
-	End Property
-
 	''' <summary> "HTTP/1.1" or "HTTP/1.0". </summary>
 	Public ReadOnly Property Version As String
 		Get
@@ -116,12 +104,6 @@ Public Class HttpRequest : Implements IDisposable
 	End Property
 
 	Public ReadOnly Property Response As HttpResponse
-		Get
-			Return mResponse
-		End Get
-	End Property
-
-	Public ReadOnly Property ResponseHeader As HttpResponse
 		Get
 			Return mResponse
 		End Get

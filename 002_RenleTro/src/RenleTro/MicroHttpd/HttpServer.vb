@@ -323,7 +323,7 @@ Public Class HttpServer
 
     Protected Overridable Sub OnValidRequestReceived(Client As HttpClient, Request As HttpRequest)
         If Me.LogRequests Then
-            LogInfo("Request received from {0}: {1} {2}", Client.RemoteIPEndPoint, Request.RequestType, Request.Uri.ToString())
+            LogInfo("Request received from {0}: {1} {2}", Client.RemoteIPEndPoint, Request.Method, Request.Uri.ToString())
         End If
 
         RaiseEvent ValidRequestReceived(Me, Client, Request)

@@ -3,7 +3,7 @@ Imports System.Threading
 Namespace RenleTro.Threading
 ''' <summary>
 ''' Runs ThreadMain on its own background thread. Stop sets the terminate event, which
-''' ThreadMain watches under either of its two names, and waits for the thread to end.
+''' ThreadMain watches, and waits for the thread to end.
 ''' </summary>
 Public MustInherit Class ThreadManager
 
@@ -17,12 +17,6 @@ Public MustInherit Class ThreadManager
     End Property
 
     Protected ReadOnly Property TerminateEvent As ManualResetEvent
-        Get
-            Return mTerminateEvent
-        End Get
-    End Property
-
-    Protected ReadOnly Property StopEvent As ManualResetEvent
         Get
             Return mTerminateEvent
         End Get
@@ -46,7 +40,7 @@ Public MustInherit Class ThreadManager
         If (mThread Is Nothing) Then
             Return True
         End If
-        Return mThread.Join(Math.Max(Timeout_ms, 0))
+        Return mThread.Join(Timeout_ms)
     End Function
 
 End Class
