@@ -184,7 +184,7 @@ Public Class HttpClient : Inherits MarshalByRefObject : Implements IDisposable
         Disconnect()
       Catch ex As IOException
         Disconnect()
-        If TypeOf ex.InnerException Is SocketException = False Then Throw
+        If TypeOf ex.InnerException Is SocketException = False Then Trace.WriteLine(ex.Message)
       Catch ex As ThreadAbortException
         Disconnect()
 			Finally
