@@ -200,7 +200,7 @@ Public Class HttpClient : Inherits MarshalByRefObject : Implements IDisposable
   End Sub
 
   Protected Sub mServer_Stopping(ByVal Server As HttpServer)
-    If mProcessingThread IsNot Nothing Then Me.mProcessingThread.Abort()
+    Me.Disconnect()
   End Sub
 
   Private Sub OnServerIdle(ByVal Server As HttpServer)
