@@ -92,6 +92,22 @@ Public Class HttpTests
 	End Sub
 
 	<Fact>
+	Public Sub StopEndsKeptAliveConnectionAndStartServesAgain()
+		Using Server As New EchoServer()
+			Server.Start()
+			Using Conn As New TcpClient("127.0.0.1", Server.Port)
+				Dim s As NetworkStream = Conn.GetStream()
+				Assert.StartsWith("HTTP/1.1 200 OK", Ask(s, "GET / HTTP/1.1" & vbCrLf & "Connection: keep-alive" & vbCrLf & vbCrLf, "0" & vbCrLf & vbCrLf))
+				Server.Stop()
+				s.ReadTimeout = 2000
+				Assert.Equal(0, s.Read(New Byte(0) {}, 0, 1))
+			End Using
+			Server.Start()
+			Assert.StartsWith("HTTP/1.1 200 OK", AskNew(Server.Port, "GET / HTTP/1.1" & vbCrLf & vbCrLf))
+		End Using
+	End Sub
+
+	<Fact>
 	Public Sub ContentTypeByExtension()
 		Assert.Equal("text/css", ContentTypes.GetExtensionType(".css"))
 		Assert.Equal("image/png", ContentTypes.GetExtensionType(".PNG"))

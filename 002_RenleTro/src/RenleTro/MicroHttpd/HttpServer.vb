@@ -230,6 +230,7 @@ Public Class HttpServer
                 ' is swallowed and leaves IsRunning false.
                 Me._IsRunning = True
                 Me.OnStart()
+                Me._ShutdownPending = False
                 Me._Thread.Start()
             End If
 
