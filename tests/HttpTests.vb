@@ -5,7 +5,7 @@ Imports RenleTro
 Imports RenleTro.MicroHttpd
 
 Public Class HttpTests
-	''' <summary> Answers GET with the 26 letters through the chunked stream, POST with its body. </summary>
+	''' <summary> Answers GET with the 26 letters through the chunked stream, POST with its body; fails on GET /fail. </summary>
 	Private Class EchoServer : Inherits HttpServer
 		Public Sub New()
 			MyBase.New(IPAddress.Loopback, 0)
@@ -14,6 +14,8 @@ Public Class HttpTests
 		Protected Overrides Sub OnValidRequestReceived(Client As HttpClient, Request As HttpRequest)
 			If Request.Method = METHOD_POST Then
 				Request.Response.WriteHttpStream(Request.GetInputStream())
+			ElseIf Request.HttpFile = "fail" Then
+				Throw New InvalidOperationException("handler failed")
 			Else
 				Request.Response.SendHeaders()
 				Using Writer As New StreamWriter(Request.Response.OpenHttpStream())
@@ -88,6 +90,21 @@ Public Class HttpTests
 			Server.Start()
 			Dim Answer As String = AskNew(Server.Port, "GET / HTTP/1.1" & vbCrLf & "X: " & New String("a"c, HttpRequest.MaxRequestLength + 1000))
 			Assert.Equal("", Answer)
+		End Using
+	End Sub
+
+	<Fact>
+	Public Sub HandlerFailureClosesConnectionAndServerKeepsServing()
+		Using Server As New EchoServer()
+			Server.Start()
+			Using Conn As New TcpClient("127.0.0.1", Server.Port)
+				Dim s As NetworkStream = Conn.GetStream()
+				Dim Bytes() As Byte = Encoding.ASCII.GetBytes("GET /fail HTTP/1.1" & vbCrLf & vbCrLf)
+				s.Write(Bytes, 0, Bytes.Length)
+				s.ReadTimeout = 2000
+				Assert.Equal(0, s.Read(New Byte(0) {}, 0, 1))
+			End Using
+			Assert.StartsWith("HTTP/1.1 200 OK", AskNew(Server.Port, "GET / HTTP/1.1" & vbCrLf & vbCrLf))
 		End Using
 	End Sub
 

@@ -187,6 +187,9 @@ Public Class HttpClient : Inherits MarshalByRefObject : Implements IDisposable
         If TypeOf ex.InnerException Is SocketException = False Then Trace.WriteLine(ex.Message)
       Catch ex As ThreadAbortException
         Disconnect()
+      Catch ex As Exception
+        Disconnect()
+        Trace.WriteLine(ex.Message)
 			Finally
 			End Try
 		End SyncLock
