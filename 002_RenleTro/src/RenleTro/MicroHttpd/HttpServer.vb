@@ -227,7 +227,7 @@ Public Class HttpServer
                 Me._Port = DirectCast(Me._Listen.LocalEndpoint, IPEndPoint).Port
                 ' Set before OnStart and before the thread starts, so Started handlers already see
                 ' IsRunning as true. Any failure in this block, such as the address being in use,
-                ' is swallowed and leaves IsRunning false.
+                ' stops the listener, leaves IsRunning false and is passed on to the caller.
                 Me._IsRunning = True
                 Me.OnStart()
                 Me._ShutdownPending = False
@@ -237,6 +237,11 @@ Public Class HttpServer
         Catch ex As Exception
             Me._IsRunning = False
 
+            If Me._Listen IsNot Nothing Then
+                Me._Listen.[Stop]()
+            End If
+
+            Throw
         End Try
     End Sub
 
