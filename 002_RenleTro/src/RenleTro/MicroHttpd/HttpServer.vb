@@ -262,8 +262,11 @@ Public Class HttpServer
 
         Try
             ' Blocks until ServerThread has run its Finally block, so Stopped is raised only after
-            ' the listener is cleared and IsRunning is false.
-            Me._Thread.Join()
+            ' the listener is cleared and IsRunning is false. Called on the server thread itself
+            ' (from a ClientConnected handler), it does not wait: the loop ends when that returns.
+            If Thread.CurrentThread IsNot Me._Thread Then
+                Me._Thread.Join()
+            End If
 
         Catch ex As MemberAccessException
             Trace.WriteLine(ex.Message)
