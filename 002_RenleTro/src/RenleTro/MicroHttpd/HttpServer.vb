@@ -154,7 +154,9 @@ Public Class HttpServer
             Me._ServerUri = value
             ' Cached entries were resolved against the old ServerUri, so they are cleared on every
             ' change.
-            Me.CachedExternalRelativeUris.Clear()
+            SyncLock Me.CachedExternalRelativeUris
+                Me.CachedExternalRelativeUris.Clear()
+            End SyncLock
             Me.OnServerUriChanged()
         End Set
     End Property
@@ -169,18 +171,24 @@ Public Class HttpServer
             Me._UriCacheMax = value
 
             ' Lowering the limit clears an oversized cache outright instead of trimming it.
-            If Me.CachedLocalRelativeUris.Count > value Then
-                Me.CachedLocalRelativeUris.Clear()
-            End If
+            SyncLock Me.CachedLocalRelativeUris
+                If Me.CachedLocalRelativeUris.Count > value Then
+                    Me.CachedLocalRelativeUris.Clear()
+                End If
+            End SyncLock
 
-            If Me.CachedExternalRelativeUris.Count > value Then
-                Me.CachedExternalRelativeUris.Clear()
-            End If
+            SyncLock Me.CachedExternalRelativeUris
+                If Me.CachedExternalRelativeUris.Count > value Then
+                    Me.CachedExternalRelativeUris.Clear()
+                End If
+            End SyncLock
 
-            If Me._CachedRelativeUriCount > value Then
-                Me._CachedRelativeUriCount = 0
-                Me._CachedRelativeUris.Clear()
-            End If
+            SyncLock Me._CachedRelativeUris
+                If Me._CachedRelativeUriCount > value Then
+                    Me._CachedRelativeUriCount = 0
+                    Me._CachedRelativeUris.Clear()
+                End If
+            End SyncLock
         End Set
     End Property
 
