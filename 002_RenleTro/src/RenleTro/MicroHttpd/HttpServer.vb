@@ -99,9 +99,7 @@ Public Class HttpServer
 
     Public Property HostName As String
         Get
-            ' Authority includes the port when it is not the default, so this can return
-            ' "box:8080", while the setter takes a host only.
-            Return Me._ServerUri.Authority
+            Return Me._ServerUri.Host
         End Get
         Set(value As String)
             Dim Uri As UriBuilder = New UriBuilder(Me._ServerUri)
