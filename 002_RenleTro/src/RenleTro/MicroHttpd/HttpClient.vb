@@ -99,6 +99,7 @@ Public Class HttpClient : Inherits MarshalByRefObject : Implements IDisposable
 		If mIsConnected = False Then Exit Sub
 
 		SyncLock mSocket
+			If mIsConnected = False Then Exit Sub
 			Try
 				If mRequest IsNot Nothing Then
 					mRequest.Dispose()
