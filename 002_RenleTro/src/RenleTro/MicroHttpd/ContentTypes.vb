@@ -102,7 +102,9 @@ Public Module ContentTypes
 			' Only found types are stored, so unknown extensions go to the registry again on every
 			' call. Exceptions other than the two caught still propagate after this runs.
 			If [Type] IsNot Nothing Then
-				_Types(Extension) = [Type]
+				SyncLock _Types
+					_Types(Extension) = [Type]
+				End SyncLock
 			End If
 		End Try
 		
@@ -119,6 +121,7 @@ Public Module ContentTypes
 			' GetValue gives Nothing when the value is absent. Non-string values are treated as
 			' not found.
 			Dim Value = Subkey.GetValue("Content Type")
+			Subkey.Close()
 			If TypeOf(Value) Is String Then
 				Return CStr(Value)
 			End If
