@@ -102,6 +102,15 @@ Public Class TagTests
 	End Sub
 
 	<Fact>
+	Public Sub PlacardColorCodeIsWhollyUpperCaseLettersOrDigits()
+		Assert.False(CALVENEXPlacard.IsValidColorCode("Ab"))
+		Assert.Throws(Of EncodingException)(Function() New CALVENEXPlacard("A,B"))
+		Dim Placard As New CALVENEXPlacard("Y7")
+		Dim MixedCase As UShort() = WithBits(Placard.EPCData, 16, 32, &H41622C2CUL) ' "Ab,,"
+		Assert.Null(NonEPCTag.GenerateTagFromData(Placard.Gen2PC, MixedCase))
+	End Sub
+
+	<Fact>
 	Public Sub Calvenex96FieldsFillTheirWidthsWithoutTouchingNeighbours()
 		Dim Tag As New CALVENEX96(CALVENEX96.FilterValues.SingleItem, CALVENEX96.ProcessCodes.Whitewood, "W0000001", 1, 1, 1, #1/1/2008#, 1, 1)
 		Tag.SerialNumber = 16383

@@ -100,7 +100,8 @@ Partial Public Class CALVENEXPlacard
 
     Public Const UriCALVENEXSmartLabelPrefix As String = UriRegexPatternPrefix
 
-    Protected Const UriRegexPatternColorCode As String = RegexPatternColorCode
+    ''' <summary>The whole color code reference: 1 to 4 upper-case letters or digits, anchored at both ends.</summary>
+    Protected Const UriRegexPatternColorCode As String = "^" & RegexPatternColorCode & "$"
 
     ''' <summary>Bit positions in the EPC words: header bits 0-13, subheader 14-15, colour code 16-47 (two words).</summary>
     Protected Enum WorkingBits

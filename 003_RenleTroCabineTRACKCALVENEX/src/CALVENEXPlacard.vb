@@ -670,8 +670,8 @@ Partial Public Class CALVENEXPlacard
         ' MinColorCodeRefLength is implicitly tested in the pattern using the Regex
         '
         If (Not Regex.IsMatch(ColorCode, UriRegexPatternColorCode)) Then
-            ' This is reached when the trimmed value contains no upper-case letter or digit,
-            ' for example "ab".
+            ' This is reached when the trimmed value is not only upper-case letters or digits,
+            ' for example "ab" or "Ab".
             Reason = Resources.GetExString(NameOf(Resources.Ex_NumericString_Must_Be_12))
 
             Return False
@@ -721,8 +721,8 @@ Partial Public Class CALVENEXPlacard
         If (valid) Then
             ' ColorCodeRef is packed by EncodeColorCode and unpacked again by
             ' IsColorCodeValid, so the reference must survive the round trip. EncodeColorCode
-            ' throws EncodingException for a reference of the wrong length or with no allowed
-            ' character, so this step can raise instead of returning False.
+            ' throws EncodingException for a reference of the wrong length or with a character
+            ' not allowed, so this step can raise instead of returning False.
             valid = IsColorCodeValid(EncodeColorCode(Me.ColorCodeRef))
         End If
 
@@ -779,8 +779,8 @@ Partial Public Class CALVENEXPlacard
         Dim s As String =
             Encoding.ASCII.GetString(bw.CopyAllWrittenBytes, 0, bw.CopyAllWrittenBytes.Length).Trim().Replace(",", "")
 
-        ' True when the remaining text contains at least one character matching the color code
-        ' pattern.
+        ' True when the remaining text is 1 to 4 upper-case letters or digits, the whole color
+        ' code pattern.
         Return (Regex.IsMatch(s, UriRegexPatternColorCode))
     End Function
 
@@ -813,8 +813,8 @@ Partial Public Class CALVENEXPlacard
         ' MinColorCodeRefLength is implicitly tested in the pattern using the Regex
         '
         If (Not Regex.IsMatch(ColorCode, UriRegexPatternColorCode)) Then
-            ' Reached when the value contains no upper-case letter or digit, for example
-            ' "a-b".
+            ' Reached when the value is not only upper-case letters or digits, for example
+            ' "a-b" or "A,B".
             Throw New EncodingException(EncodingScheme,
                                         TagPart.ColorCode,
                                         ColorCode,
@@ -854,8 +854,8 @@ Partial Public Class CALVENEXPlacard
         Dim s As String =
             Encoding.ASCII.GetString(bw.CopyAllWrittenBytes, 0, bw.CopyAllWrittenBytes.Length).Trim().Replace(",", "")
 
-        ' Text with no upper-case letter or digit raises EncodingException carrying the
-        ' numeric value, which makes the ColorCode getter throw for such bits.
+        ' Text that is not 1 to 4 upper-case letters or digits raises EncodingException
+        ' carrying the numeric value, which makes the ColorCode getter throw for such bits.
         If (Not Regex.IsMatch(s, UriRegexPatternColorCode)) Then
             Throw New EncodingException(EncodingScheme,
                                         TagPart.ColorCode,
