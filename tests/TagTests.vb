@@ -111,6 +111,16 @@ Public Class TagTests
 	End Sub
 
 	<Fact>
+	Public Sub PCChecksAndTryConversionsFollowTheAFI()
+		Dim Pallet As CALVENEX96 = NewCalvenex96()
+		Dim Placard As New CALVENEXPlacard("Y7")
+		Assert.True(CALVENEX96.IsValidGen2PC(Pallet.Gen2PC))
+		' Another tag type's PC word gives Nothing, not an exception.
+		Assert.Null(CALVENEX96.TryConvertTagDataToCALVENEX96(Placard.Gen2PC, Pallet.EPCData))
+		Assert.Null(CALVENEXPlacard.TryConvertTagDataToCALVENEXPlacard({Pallet.Gen2PC}.Concat(Placard.EPCData).ToArray()))
+	End Sub
+
+	<Fact>
 	Public Sub Calvenex96FieldsFillTheirWidthsWithoutTouchingNeighbours()
 		Dim Tag As New CALVENEX96(CALVENEX96.FilterValues.SingleItem, CALVENEX96.ProcessCodes.Whitewood, "W0000001", 1, 1, 1, #1/1/2008#, 1, 1)
 		Tag.SerialNumber = 16383

@@ -711,9 +711,9 @@ Imports RenleTro.Utility.ArrayEx
                                                   ByVal EPCData() As UInt16) As CALVENEX96
 
     If EPCData Is Nothing Then Return Nothing
-    ' An AFI outside &H10 to &H12 makes the constructor throw ArgumentException, and that
-    ' exception propagates from here.
     If EPCData.Length <> 6 Then Return Nothing
+    ' An AFI outside &H10 to &H12 would make the constructor throw ArgumentException.
+    If PCToAFI(Gen2PC) < &H10 OrElse &H12 < PCToAFI(Gen2PC) Then Return Nothing
     Return TryCast(New CALVENEX96(Gen2PC, EPCData), CALVENEX96)
   End Function
 
@@ -934,8 +934,9 @@ Imports RenleTro.Utility.ArrayEx
   Public Shared Function IsValidGen2PC(ByVal Gen2PC As UInt16) As Boolean
     Dim afi As Byte
     Dim utn As Integer = PCToAFI(Gen2PC)
-    ' Only an AFI of exactly &H10, the SingleItem filter value, passes this check.
-    If utn <> &H10 Then Return False
+    ' Only the AFIs &H10 to &H12 (SingleItem, Grouping, Pallet) pass this check, the same ones
+    ' the raw-data constructor accepts.
+    If utn < &H10 OrElse &H12 < utn Then Return False
 
     ' User/Memory - Bit-9: Reserved value is 0 for this specific encode version.
     If Not IsValidGen2PC_UserMemoryBit(Gen2PC) Then Return False

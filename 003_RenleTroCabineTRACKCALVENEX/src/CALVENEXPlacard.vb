@@ -322,8 +322,9 @@ Partial Public Class CALVENEXPlacard
         ' word.
         epcData = ArrayEx.GetSubset(Of UShort)(Data, 1, NumBits \ 16)
 
-        ' This calls the internal constructor directly, so a PC word whose AFI is not the
-        ' default raises ArgumentException from the constructor rather than returning Nothing.
+        ' The internal constructor raises ArgumentException for a PC word whose AFI is not the
+        ' default, so such a PC word returns Nothing here.
+        If (ExtractAFIFromGen2PC(PC) <> DefaultGen2AFIValue) Then Return Nothing
         Return (New CALVENEXPlacard(PC, epcData))
     End Function
 
