@@ -864,7 +864,7 @@ Imports RenleTro.Utility.ArrayEx
     Else
       ' A Uri that does not match the full pattern, after any prefix completion, is rejected
       ' here.
-      Throw New ArgumentException(EncodingScheme, Uri)
+      Throw New ArgumentException(String.Format("Not a {0} tag URI: {1}", EncodingScheme, Uri), "Uri")
     End If
   End Function
 
@@ -1157,9 +1157,8 @@ Imports RenleTro.Utility.ArrayEx
     Dim srtYY As Integer = EncodedShiftDate >> 9
     Dim YY As Integer = 2000 + srtYY
     Dim DDD As Integer = EncodedShiftDate And &H1FF
-    ' A day value of 0 is not caught here. AddDays(-1) then lands on 31 December of the previous
-    ' year, and only the range check below applies.
-    If DDD > CInt(IIf(DateTime.IsLeapYear(YY), 366, 365)) Then Throw New EPCFieldInvalidException(EncodingScheme, "Shift Date", EncodedShiftDate, "Shift Date day of year value is out of range.")
+    ' A day value of 0 is refused too; AddDays(-1) would land on 31 December of the previous year.
+    If DDD < 1 OrElse DDD > CInt(IIf(DateTime.IsLeapYear(YY), 366, 365)) Then Throw New EPCFieldInvalidException(EncodingScheme, "Shift Date", EncodedShiftDate, "Shift Date day of year value is out of range.")
     Dim d As New DateTime(YY, 1, 1)
     Dim s As DateTime = d.AddDays(DDD - 1)
 

@@ -177,7 +177,7 @@ Namespace MelleLio
 
             ' Reads the passed array rather than mEPCData, using the same split as the Header
             ' property; an empty array throws IndexOutOfRangeException here.
-            Dim LHeaderByte As Byte = EPCData(0) >> 2 'ignore debug warning re() possible loss of precision
+            Dim LHeaderByte As UInt16 = EPCData(0) >> 2 ' the header is 14 bits: a Byte would overflow
             If LHeaderByte <> ExpectedHeaderByte Then
                 Throw New ArgumentOutOfRangeException(String.Format(ErrMsgEPCTagDataUnrecognized, LHeaderByte, ExpectedHeaderByte), "EPCData")
             End If
