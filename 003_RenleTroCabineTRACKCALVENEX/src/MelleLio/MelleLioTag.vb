@@ -79,7 +79,7 @@ Namespace MelleLio
 
 #Region "Properties"
 
-        Public ReadOnly Property Header() As Byte
+        Public ReadOnly Property Header() As UInt16
             Get
 
                 If mEPCData.Length < 1 Then
