@@ -37,10 +37,10 @@ Public Class ReaderTests
     End Sub
 
     ''' <summary>Enabled and started on File, antennas 1 and 2 configured; waits for the connection.</summary>
-    Private Shared Function StartReader(File As String, Optional WaitMs As Integer = 10000) As ReaderRevolution
+    Private Shared Function StartReader(File As String, Optional WaitMs As Integer = 10000, Optional RxSensitivity2 As Integer = -80) As ReaderRevolution
         Dim Cfg As New ReaderConfiguration With {.FriendlyName = "Dock", .ReaderId = File}
         Cfg.AntennaConfigList.Add(New AntennaConfig With {.AntennaId = 1})
-        Cfg.AntennaConfigList.Add(New AntennaConfig With {.AntennaId = 2})
+        Cfg.AntennaConfigList.Add(New AntennaConfig With {.AntennaId = 2, .RxSensitivity_dBm = RxSensitivity2})
         Dim Rdr As New ReaderRevolution(Cfg, Nothing)
         Dim Connected As New ManualResetEvent(False)
         AddHandler Rdr.ConnectionStatusChanged, Sub(s, IsUp) If IsUp Then Connected.Set()
@@ -81,8 +81,27 @@ Public Class ReaderTests
             Assert.False(Rdr.IsConnected)
             Assert.False(Rdr.StartInventory(0, ErrMsg))
             Assert.Equal("The reader is not connected.", ErrMsg)
+            ErrMsg = Nothing
+            Dim Clear = Tasks.Task.Run(Function() Rdr.ClearAntennaBuffer(1, ErrMsg))
+            Assert.True(Clear.Wait(5000))
+            Assert.False(Clear.Result)
+            Assert.Equal("The reader is not connected.", ErrMsg)
         Finally
             Rdr.Stop(0)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StartInventoryFailsWhenTheSpecCannotBeBuilt()
+        Dim Rdr As ReaderRevolution = StartReader(ReaderFile, RxSensitivity2:=-90)
+        Try
+            Dim ErrMsg As String = Nothing
+            Dim Start = Tasks.Task.Run(Function() Rdr.StartInventory(0, ErrMsg))
+            Assert.True(Start.Wait(5000))
+            Assert.False(Start.Result)
+            Assert.StartsWith("Unknown exception occurred", ErrMsg)
+        Finally
+            Rdr.Stop(5000)
         End Try
     End Sub
 

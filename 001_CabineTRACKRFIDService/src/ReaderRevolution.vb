@@ -871,13 +871,17 @@ Partial Public Class ReaderRevolution
 
         ErrMsg = NO_ERROR_DESCRIPTION
 
+        ' ThreadMain drains mQueue only while the reader is enabled and connected.
+        If Not IsEnabled OrElse Not IsConnected Then
+            ErrMsg = CMD_RFID_CTRL_NOT_CONNECTED
+            Return False
+        End If
+
         Dim clearCommand As New ControlMessage(ControlCommands.ClearAntennaBuffer, CUShort(AntennaId))
         mQueue.Enqueue(clearCommand)
 
-        ' This waits with no timeout. ThreadMain drains mQueue only while the reader is
-        ' enabled and connected, so this call blocks until then, and no connection check is
-        ' made beforehand. ProcessCommand signals only CompletedEvent for this command and
-        ' records any exception text in ErrorMessage.
+        ' This waits with no timeout. ProcessCommand signals FailedEvent, with the exception
+        ' text in ErrorMessage, for an antenna id it has no buffer for.
         Select Case WaitHandle.WaitAny({clearCommand.CompletedEvent, clearCommand.FailedEvent}, Timeout.Infinite, False)
 
             Case 0 ' Done
@@ -1014,7 +1018,15 @@ Partial Public Class ReaderRevolution
     Private Sub ProcessCommand(ByVal row As ControlMessage)
         Select Case row.Command
             Case ControlCommands.InventoryStart
-                ProcessInventoryStart(row)
+                Try
+                    ProcessInventoryStart(row)
+                Catch ex As Exception
+                    ' The caller waits on these events, so a spec that cannot be built or
+                    ' sent fails the command before ThreadMain logs the exception.
+                    row.ErrorMessage = String.Format(ERR_UNKNOWN_EXCEPTION_OCCURRED_IN, ex.Message)
+                    row.FailedEvent.Set()
+                    Throw
+                End Try
             Case ControlCommands.InventoryStop
                 ProcessInventoryStop(row)
             Case ControlCommands.TagRead
@@ -1028,10 +1040,11 @@ Partial Public Class ReaderRevolution
                     ' Payload is the antenna id. Ids outside 1..32 throw KeyNotFoundException,
                     ' which is caught here.
                     mTagActivity(CUShort(row.Payload)).Clear()
+                    row.CompletedEvent.Set()
                 Catch ex As Exception
                     row.ErrorMessage = ex.Message
+                    row.FailedEvent.Set()
                 End Try
-                row.CompletedEvent.Set()
             Case ControlCommands.AntennaFault
                 ' Only configured antennas are flagged. GetReaderAntennaProperties may set
                 ' Connected back on its next read from the reader.
