@@ -204,4 +204,20 @@ Public Class ReaderTests
         Assert.Equal(3, Poll(Rdr).Count)
     End Sub
 
+    <Fact>
+    Public Sub PollingWhileTagsAreQueuedLosesNone()
+        Dim Rdr As New FedReader
+        Dim Feeder As New Thread(Sub()
+                                     For i As Integer = 1 To 200000
+                                         Rdr.Feed(1, New CALVENEXEmployee("AB12"))
+                                     Next
+                                 End Sub)
+        Feeder.Start()
+        Dim Count As Integer = 0
+        While Feeder.IsAlive
+            Count += Poll(Rdr).Count
+        End While
+        Assert.Equal(200000, Count + Poll(Rdr, 200000).Count)
+    End Sub
+
 End Class

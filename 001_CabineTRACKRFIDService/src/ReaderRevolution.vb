@@ -841,14 +841,17 @@ Partial Public Class ReaderRevolution
 
         Try
             ' Takes at most MaxTags entries in arrival order. A MaxTags of 0 or less returns
-            ' an empty list and leaves everything queued.
-            While mTagActivityList.Count > 0 AndAlso TagList.Count < MaxTags
-                TagList.Add(mTagActivityList.Dequeue)
-            End While
+            ' an empty list and leaves everything queued. The worker thread fills and clears
+            ' the queue under the same lock.
+            SyncLock mTagActivityList
+                While mTagActivityList.Count > 0 AndAlso TagList.Count < MaxTags
+                    TagList.Add(mTagActivityList.Dequeue)
+                End While
 
-            ' On an exception this line is skipped, so RemainingTags keeps whatever value the
-            ' caller passed in.
-            RemainingTags = mTagActivityList.Count
+                ' On an exception this line is skipped, so RemainingTags keeps whatever value the
+                ' caller passed in.
+                RemainingTags = mTagActivityList.Count
+            End SyncLock
 
             RetVal = True
 
@@ -972,7 +975,9 @@ Partial Public Class ReaderRevolution
         For i As Integer = 1 To MAX_ANTENNAS
             mTagActivity(i).Clear()
         Next
-        mTagActivityList.Clear()
+        SyncLock mTagActivityList
+            mTagActivityList.Clear()
+        End SyncLock
 
         ' Every spec this class builds uses ROSPEC_ID, so existing specs are deleted before
         ' the new one is added. The delete and add results are not checked; only the enable
@@ -1618,12 +1623,16 @@ Partial Public Class ReaderRevolution
                     ' report. Other EPCs are queued only the first time they appear on that
                     ' antenna since the last clear.
                     If calvenex IsNot Nothing Then
-                        mTagActivityList.Enqueue(TagActivity)
+                        SyncLock mTagActivityList
+                            mTagActivityList.Enqueue(TagActivity)
+                        End SyncLock
                     ElseIf mTagActivity(TagActivity.Antenna).ContainsKey(epc) = False Then
                         ' Keyed by EPC. The same EPC seen on another antenna is tracked
                         ' separately and queued again.
                         mTagActivity(TagActivity.Antenna).Add(epc, epc)
-                        mTagActivityList.Enqueue(TagActivity)
+                        SyncLock mTagActivityList
+                            mTagActivityList.Enqueue(TagActivity)
+                        End SyncLock
                     End If
                 Next
             Catch ex As Exception
