@@ -83,6 +83,7 @@ Namespace RenleTro.RFID.EPCglobal.LLRP
     End Enum
 
     Public Enum ROSpecStopTriggerType
+        Null
         Duration
     End Enum
 

@@ -266,12 +266,12 @@ Namespace RenleTro.RFID.EPCglobal.LLRP
         End Sub
 
         ''' <summary>
-        ''' Reads the field every READ_INTERVAL_MS until the ROSpec's stop-trigger duration ends (0: until
-        ''' stopped). Each read of a tag on a connected antenna that the ROSpec lists is one report.
+        ''' Reads the field every READ_INTERVAL_MS until the ROSpec's stop-trigger duration ends (a Null
+        ''' trigger: until stopped). Each read of a tag on a connected antenna that the ROSpec lists is one report.
         ''' </summary>
         Private Sub Run(ByVal spec As ROSpec, ByVal runStop As ManualResetEvent, ByVal notify As Boolean)
-            Dim duration As UInt32 = spec.SubParameters.OfType(Of ROBoundarySpec)().First().ROSpecStopTrigger.DurationTriggerValue
-            Dim ends As DateTime = If(duration = 0, DateTime.MaxValue, DateTime.UtcNow.AddMilliseconds(duration))
+            Dim trigger As ROSpecStopTrigger = spec.SubParameters.OfType(Of ROBoundarySpec)().First().ROSpecStopTrigger
+            Dim ends As DateTime = If(trigger.ROSpecStopTriggerType = ROSpecStopTriggerType.Null, DateTime.MaxValue, DateTime.UtcNow.AddMilliseconds(trigger.DurationTriggerValue))
             Dim antennas As List(Of UInt16) = spec.SubParameters.OfType(Of AISpec)().First().AntennaIDs
             Dim selector As TagReportContentSelector = Descendants(spec.SubParameters).OfType(Of TagReportContentSelector)().FirstOrDefault()
             Dim pcBits As Boolean = Descendants(spec.SubParameters).OfType(Of C1G2EPCMemorySelector)().Any(Function(m) m.EnablePCBits)

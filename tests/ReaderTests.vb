@@ -131,6 +131,21 @@ Public Class ReaderTests
     End Sub
 
     <Fact>
+    Public Sub InventoryKeepsReadingUntilStopped()
+        Dim Rdr As ReaderRevolution = StartReader(ReaderFile)
+        Try
+            Dim ErrMsg As String = Nothing
+            Assert.True(Rdr.StartInventory(0, ErrMsg))
+            Thread.Sleep(2500)
+            Poll(Rdr)
+            Thread.Sleep(600)
+            Assert.NotEmpty(Poll(Rdr)) ' the badge comes on every read
+        Finally
+            Rdr.Stop(5000)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ClearAntennaBufferLetsOnlyThatAntennasTagsComeAgain()
         Dim Rdr As ReaderRevolution = StartReader(ReaderFile)
         Try

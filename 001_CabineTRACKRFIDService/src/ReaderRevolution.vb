@@ -1376,7 +1376,7 @@ Partial Public Class ReaderRevolution
         ' now set up the Reader Operation Spec
         Dim spec As ROSpec
         Dim boundarySpec As New ROBoundarySpec With {.ROSpecStartTrigger = New ROSpecStartTrigger(ROSpecStartTriggerType.Immediate), _
-                                                     .ROSpecStopTrigger = New ROSpecStopTrigger(ROSpecStopTriggerType.Duration, 2000)} ' Stop after 2 seconds.
+                                                     .ROSpecStopTrigger = New ROSpecStopTrigger(ROSpecStopTriggerType.Null, 0)} ' Run until the spec is deleted (StopInventory).
 
         ' create an inventory spec
         Dim stopTrigger As New AISpecStopTrigger(AISpecStopTriggerType.Duration, 0)
