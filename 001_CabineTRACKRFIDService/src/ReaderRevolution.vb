@@ -116,10 +116,10 @@ Partial Public Class ReaderRevolution
         ''' <value>value (in dBm*100) for a given power</value>
         Default Public ReadOnly Property TxPower(ByVal Index As UInt16) As UInt16
             Get
-                ' The argument is looked up among the stored power keys, and the matching key
-                ' itself is returned. Anything not stored yields &HFFFF.
-                If mTxPowerAndIndex.ContainsKey(Index) Then
-                    Return mTxPowerAndIndex.Keys(mTxPowerAndIndex.IndexOfKey(Index))
+                ' The argument is looked up among the stored chip indices, and the power stored
+                ' with it is returned. An index not stored yields &HFFFF.
+                If mTxPowerAndIndex.ContainsValue(Index) Then
+                    Return mTxPowerAndIndex.Keys(mTxPowerAndIndex.IndexOfValue(Index))
                 Else
                     Return &HFFFF
                 End If
@@ -163,9 +163,9 @@ Partial Public Class ReaderRevolution
         Function FindClosestTxPower(ByVal LookupTxPower As UInt16) As UInt16
             If Count <= 0 Then Return &HFFFF
 
-            ' Starting from 0 means a lookup below the lowest entry is weighed against 0, so
-            ' the result can be 0, a power with no chip index. For example, table {1000, 1500}
-            ' and lookup 400 give 400 against 600, and 0 is returned.
+            ' prev starts at 0, but the lowest entry has no lower neighbour, so a lookup below
+            ' it returns the lowest entry. For example, table {1000, 1500} and lookup 400 give
+            ' 1000.
             Dim prev As UInt16 = 0 ' 0 transmit power
             Dim prevDiff As UInt32
             For Each power As UInt16 In mTxPowerAndIndex.Keys
@@ -177,7 +177,7 @@ Partial Public Class ReaderRevolution
                     ' The strict comparison sends ties to the higher power. With table {1000,
                     ' 1026}, lookup 1013 gives 13 against 13 and returns 1026, while lookup
                     ' 1012 returns 1000.
-                    If prevDiff < (power - LookupTxPower) Then
+                    If prevDiff < (power - LookupTxPower) AndAlso power <> mTxPowerAndIndex.Keys(0) Then
                         Return prev
                     Else
                         Return power
@@ -214,9 +214,8 @@ Partial Public Class ReaderRevolution
         ''' <param name="TxPowerIndex">The chip index of the settings value.</param>
         ''' <param name="TxPower">The closest power setting, in 1/100 dBm.</param>
         Sub FindClosestTxPower(ByVal LookupTxPower As UInt16, ByRef TxPowerIndex As Integer, ByRef TxPower As UInt16)
-            ' The outputs default to -1 and &HFFFF. They stay that way for an empty table, and
-            ' also when the lookup is at or above the highest entry, because the loop only
-            ' assigns them on finding a higher power.
+            ' The outputs default to -1 and &HFFFF and stay that way for an empty table. A
+            ' lookup at or above the highest entry gets the highest entry.
             TxPowerIndex = -1
             TxPower = &HFFFF
             If Count <= 0 Then
@@ -224,8 +223,8 @@ Partial Public Class ReaderRevolution
             End If
 
             Dim prev As UInt16 = 0 ' 0 transmit power
-            ' As in the function overload, a lookup below the lowest entry can resolve to
-            ' power 0 with index 0.
+            ' As in the function overload, a lookup below the lowest entry resolves to the
+            ' lowest entry.
             Dim prevIndex As UInt16 = 0
             Dim prevDiff As UInt32
             For Each kvp As KeyValuePair(Of UInt16, UInt16) In mTxPowerAndIndex
@@ -234,7 +233,7 @@ Partial Public Class ReaderRevolution
 
                 If power > LookupTxPower Then ' if we find the next power setting that is higher than the given power...
                     prevDiff = LookupTxPower - prev ' find the difference between this lookup value and the lower bound, 
-                    If prevDiff < (power - LookupTxPower) Then ' if it is lower than the difference between the higher bound...
+                    If prevDiff < (power - LookupTxPower) AndAlso power <> mTxPowerAndIndex.Keys(0) Then ' if it is lower than the difference between the higher bound...
                         TxPowerIndex = prevIndex ' use the lower boundary
                         TxPower = prev
                     Else
@@ -246,6 +245,10 @@ Partial Public Class ReaderRevolution
                 prevIndex = idx
                 prev = power
             Next
+            If TxPowerIndex = -1 Then
+                TxPowerIndex = prevIndex
+                TxPower = prev
+            End If
         End Sub
 
         ''' <summary>
@@ -255,9 +258,8 @@ Partial Public Class ReaderRevolution
         ''' <value>Index of the closest power to the given TxPower_dBm</value>
         ''' <remarks></remarks>
         Function GetTxPowerIndex(ByVal TxPower_dBm As Double) As UInt16
-            ' Snaps to the nearest table power first, so most values map to a real chip index.
-            ' An empty table, or a lookup that snaps to 0 below the lowest entry, yields
-            ' &HFFFF.
+            ' Snaps to the nearest table power first, so every value maps to a real chip index.
+            ' An empty table yields &HFFFF.
             Return GetTxPowerIndex(FindClosestTxPower(CUShort(Math.Round(TxPower_dBm * 100, 0))))
         End Function
 
