@@ -167,6 +167,7 @@ Public Class ServiceTests
             Dim css = RawGet(14292, "/site.css")
             Assert.Contains("Content-Type: text/css", css)
             Assert.EndsWith("body{}", css)
+            IO.File.WriteAllText(Path.Combine(root, "html", "site.css"), "body{}") ' the served file is closed
             Assert.StartsWith("HTTP/1.1 404", RawGet(14292, "/../secret.txt"))
         Finally
             ws.Stop()

@@ -139,8 +139,8 @@ Public Class WebServer
 			Else
 				' There was no file stream. We failed to return
 				' the requested file.
-				Throw New HttpNotFoundException(
-						"/{0} not found."
+				Throw New HttpNotFoundException(String.Format(
+						"/{0} not found.", relPath)
 					)
 			End If
 		End If
@@ -204,24 +204,27 @@ Public Class WebServer
 		Request.Response.ContentType = ContentTypes.GetExtensionType(x)
 
 		' Only pages with an SSI extension (.html, .shtml and those added by AddExtension) get
-		' directive expansion. Everything else is streamed unchanged.
-		Select Case True
-			Case mSSIExtensions.Contains(LCase(x))
-				Dim headersSent As Boolean = Request.Response.SendHeaders()
-				Dim writer As New IO.StreamWriter(
-		Request.Response.OpenHttpStream()
-		)
-				Dim reader As New IO.StreamReader(s)
+		' directive expansion. Everything else is streamed unchanged. The file or resource
+		' stream is closed when the page is sent, or when sending it fails.
+		Using s
+			Select Case True
+				Case mSSIExtensions.Contains(LCase(x))
+					Dim headersSent As Boolean = Request.Response.SendHeaders()
+					Dim writer As New IO.StreamWriter(
+			Request.Response.OpenHttpStream()
+			)
+					Dim reader As New IO.StreamReader(s)
 
-				StreamSSI(reader, writer)
+					StreamSSI(reader, writer)
 
-				writer.Flush()
-				writer.Close()
-			Case Else
-				Request.Response.WriteHttpStream(
-								s
-								)
-		End Select
+					writer.Flush()
+					writer.Close()
+				Case Else
+					Request.Response.WriteHttpStream(
+									s
+									)
+			End Select
+		End Using
 	End Sub
 
 	Protected Sub StreamSSI(sr As IO.StreamReader, sw As IO.StreamWriter)
