@@ -33,6 +33,10 @@ Public Class ServiceTests
             Return mXmlServer
         End Function
 
+        Public Sub Shutdown()
+            ShutdownManager()
+        End Sub
+
         Public Function StatusRows() As String
             Return SSIMethod_GetReaderStatusTableEntries() & SSIMethod_GetMessageHistoryTableEntries()
         End Function
@@ -130,6 +134,13 @@ Public Class ServiceTests
         Finally
             mgr.Readers.Stop(1000)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ShutdownAfterAStartThatFailedBeforeTheServersStopsTheReaders()
+        Dim mgr As New Manager(New String() {SampleReader})
+        mgr.Readers.Start()
+        mgr.Shutdown()
     End Sub
 
     <Fact>

@@ -197,21 +197,23 @@ Public Class ServiceManager
             mWebServer.Start()
         Catch ex As Exception
             ' A failure at any step skips all later steps, so the servers created after that
-            ' point are never started.
+            ' point are never started. The manager then ends, and ShutdownManager stops what
+            ' did start.
             Logger.Log(LogLevel.FATAL,
                        "Error while initializing: {0}",
                        ex)
+            TerminateEvent.Set()
         End Try
     End Sub
 
     ''' <summary>
     ''' The web and XML front ends stop before the readers, so no new request reaches a reader
-    ''' while it is being stopped.
+    ''' while it is being stopped. After a failed InitManager, only what was created is stopped.
     ''' </summary>
     Protected Sub ShutdownManager()
-        mWebServer.Stop()
-        mXmlServer.Stop()
-        mReaderMgr.Stop(1000)
+        mWebServer?.Stop()
+        mXmlServer?.Stop()
+        mReaderMgr?.Stop(1000)
     End Sub
 
     Protected Sub mXmlServer_XmlRequest(xs As XmlServer,
@@ -816,7 +818,7 @@ Public Class ServiceManager
 
             mMsgHistory.Add(String.Format("[<{0}>,{1},{2}]",
                                           MsgDir,
-                                          DateAndTime.Now.ToString("hh:mm:ss MM/dd/yyyy"),
+                                          DateAndTime.Now.ToString("HH:mm:ss MM/dd/yyyy"),
                                           ClientId,
                                           Msg.XmlSerialize()))
         End SyncLock

@@ -85,7 +85,8 @@ Public Class SvcMain
     Protected Overrides Sub OnStop()
         Me.EventLog.WriteEntry("OnStop called", Diagnostics.EventLogEntryType.Information)
 
-        mServiceMgr.Stop()
+        ' Nothing when the start failed before the service manager was taken.
+        If mServiceMgr IsNot Nothing Then mServiceMgr.Stop()
     End Sub
 
     Protected Sub StartRFIDServer()
