@@ -137,7 +137,7 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub ShutdownAfterAStartThatFailedBeforeTheServersStopsTheReaders()
+    Public Sub ShutdownAfterAStartThatFailedBeforeTheServersDoesNotThrow()
         Dim mgr As New Manager(New String() {SampleReader})
         mgr.Readers.Start()
         mgr.Shutdown()
