@@ -187,8 +187,8 @@ Public Class WebServer
 			 "Invalid POST received: {0}",
 			 x
 			 )
-			Throw New HttpNotFoundException(
-			 "/{0} not found."
+			Throw New HttpNotFoundException(String.Format(
+			 "/{0} not found.", Request.HttpFile)
 			 )
 		End Try
 	End Sub
