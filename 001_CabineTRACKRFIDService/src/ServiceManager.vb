@@ -676,7 +676,7 @@ Public Class ServiceManager
 
                     Rows(i) = BuildHtmlTableRow(cfg.FriendlyName,
                                                 False,
-                                                "/xmlserver/xml/?AddReader&name={0}",
+                                                String.Format("/xmlserver/xml/?AddReader&name={0}", cfg.FriendlyName),
                                                 cfg.ReaderId,
                                                 ser,
                                                 GetLicenseStatus(Rdr, Lic))
