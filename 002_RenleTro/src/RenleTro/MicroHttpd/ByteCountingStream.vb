@@ -1,4 +1,4 @@
-Namespace Bootstrap
+Namespace RenleTro.MicroHttpd
 ''' <summary>
 ''' A write-only stream over another that counts the bytes written through it. Closing it leaves
 ''' the inner stream open.

@@ -1,4 +1,4 @@
-Namespace Bootstrap
+Namespace RenleTro.MicroHttpd
 ''' <summary>
 ''' Lets hashed collections match keys regardless of case.
 ''' </summary>

@@ -1,4 +1,4 @@
-Namespace Bootstrap
+Namespace RenleTro.MicroHttpd
 Friend NotInheritable Class ChunkedEncodingStream
     Inherits ByteCountingStream
     Public Sub New(BaseStream As IO.Stream)

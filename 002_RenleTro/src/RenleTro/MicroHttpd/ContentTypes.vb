@@ -1,5 +1,3 @@
-Imports Bootstrap
-
 Namespace RenleTro.MicroHttpd
 Public Module ContentTypes
 	''' <summary>

@@ -1,5 +1,3 @@
-Imports Bootstrap
-
 Namespace RenleTro.MicroHttpd
 ''' <summary> Request headers by name, whatever their case. </summary>
 Public Class HttpRequestHeaders : Inherits Hashtable

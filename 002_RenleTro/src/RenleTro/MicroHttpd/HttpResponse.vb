@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Text
-Imports Bootstrap
 
 Namespace RenleTro.MicroHttpd
 ''' <summary>
