@@ -44,7 +44,7 @@ Public Class HttpServer
 #Region " Constructors & Destructor "
 
     Public Sub New()
-        Me.New(IPAddress.Any, 80)
+        Me.New(IPAddress.Any, DEFAULT_HTTP_PORT_NUMBER)
 
     End Sub
 
@@ -54,7 +54,7 @@ Public Class HttpServer
     End Sub
 
     Public Sub New(LocalAddress As IPAddress)
-        Me.New(LocalAddress, 80)
+        Me.New(LocalAddress, DEFAULT_HTTP_PORT_NUMBER)
 
     End Sub
 
@@ -62,7 +62,7 @@ Public Class HttpServer
     Public Sub New(LocalAddress As IPAddress, Port As Integer)
         Me._LocalAddress = LocalAddress
         Me._Port = Port
-        Me.ServerUri = New Uri("http://" & Dns.GetHostName() & If(Port = 80, "", ":" & Port.ToString(CultureInfo.InvariantCulture)))
+        Me.ServerUri = New Uri("http://" & Dns.GetHostName() & If(Port = DEFAULT_HTTP_PORT_NUMBER, "", ":" & Port.ToString(CultureInfo.InvariantCulture)))
         Dim Assembly As AssemblyName = Reflection.Assembly.GetExecutingAssembly().GetName()
         Me._ServerName = Assembly.Name & "/" & Assembly.Version.ToString()
         ' Fires every second from one second after construction, whether or not Start was called,
@@ -85,7 +85,7 @@ Public Class HttpServer
     ''' <summary> Gets the version </summary>
     Public Shared ReadOnly Property HttpVersion() As String
         Get
-            Return "1.1"
+            Return HTTP_VERSION
         End Get
     End Property
 
