@@ -15,8 +15,7 @@ Namespace RenleTro.MicroHttpd
             End If
             ' Every dash splits, so a list like "0-1,5-6" gives three parts and is rejected below.
             RangeSpec = RangeSpec.Substring("bytes=".Length)
-            Dim SplitLimit As Char() = {"-"c}
-            Dim Values As String() = RangeSpec.Split(SplitLimit)
+            Dim Values As String() = RangeSpec.Split({"-"c})
             If Values.Length <> 2 Then
                 Throw New FormatException()
             End If

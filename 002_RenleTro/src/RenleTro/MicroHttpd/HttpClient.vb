@@ -86,7 +86,7 @@ Public Class HttpClient : Inherits MarshalByRefObject : Implements IDisposable
 		AddHandler Server.Stopping, AddressOf mServer_Stopping
 
 		Try
-			Dim AR As IAsyncResult = mStream.BeginRead(mBuffer, 0, mBuffer.Length, New AsyncCallback(AddressOf mStream_BeginReadCallback), Me)
+			mStream.BeginRead(mBuffer, 0, mBuffer.Length, New AsyncCallback(AddressOf mStream_BeginReadCallback), Me)
 		Catch ex As IOException
       Disconnect()
 			Throw
