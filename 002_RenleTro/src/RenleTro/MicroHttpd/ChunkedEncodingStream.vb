@@ -10,10 +10,10 @@ Friend NotInheritable Class ChunkedEncodingStream
     ''' </summary>
     Public Overrides Sub Write(Buffer() As Byte, Offset As Integer, Count As Integer)
         ' A Count of 0 writes the zero-length chunk, which ends a chunked body.
-        Dim AChunk As String = Count.ToString("X", System.Globalization.CultureInfo.InvariantCulture) & vbCrLf
+        Dim ChunkHeader As String = Count.ToString("X", System.Globalization.CultureInfo.InvariantCulture) & vbCrLf
         Dim vbCrLfBytes() As Byte
-        Dim AChunkBytes() As Byte = System.Text.Encoding.ASCII.GetBytes(AChunk)
-        _innerStream.Write(AChunkBytes, 0, AChunkBytes.Length)
+        Dim ChunkHeaderBytes() As Byte = System.Text.Encoding.ASCII.GetBytes(ChunkHeader)
+        _innerStream.Write(ChunkHeaderBytes, 0, ChunkHeaderBytes.Length)
         WriteCounted(Buffer, Offset, Count, True)
         vbCrLfBytes = System.Text.Encoding.ASCII.GetBytes(vbCrLf)
         _innerStream.Write(vbCrLfBytes, 0, vbCrLfBytes.Length)
