@@ -55,21 +55,21 @@ Namespace MelleLio
         End Sub
 
         ''' <summary>
-        ''' Builds a blank tag: EPCLengthToNumBytes turns the bit length into a size, which feeds
+        ''' Builds a blank tag: EPCLengthToNumWords turns the bit length into a size, which feeds
         ''' both the PC word (with the dual-access flag and AFI) and the zero-filled data array.
         ''' </summary>
         Protected Sub New(ByVal NumBits As Integer, ByVal AFI As Byte)
-            InitMelleLioTag(NumBits, CreateGen2PC(EPCLengthToNumBytes(NumBits), mEnableDualTagAccessFIDRanges, AFI), CreateEPCDataArray(EPCLengthToNumBytes(NumBits)))
+            InitMelleLioTag(NumBits, CreateGen2PC(EPCLengthToNumWords(NumBits), mEnableDualTagAccessFIDRanges, AFI), CreateEPCDataArray(EPCLengthToNumWords(NumBits)))
         End Sub
 
         Protected Sub New(ByVal NumBits As Integer, ByVal AFI As Byte, ByVal Header As Byte, ByVal SubHeader As Byte)
             ' As above, but the first data word already carries Header and SubHeader.
-            InitMelleLioTag(NumBits, CreateGen2PC(EPCLengthToNumBytes(NumBits), mEnableDualTagAccessFIDRanges, AFI), CreateEPCDataArray(EPCLengthToNumBytes(NumBits), Header, SubHeader))
+            InitMelleLioTag(NumBits, CreateGen2PC(EPCLengthToNumWords(NumBits), mEnableDualTagAccessFIDRanges, AFI), CreateEPCDataArray(EPCLengthToNumWords(NumBits), Header, SubHeader))
         End Sub
 
         Protected Sub New(ByVal NumBits As Integer, ByVal AFI As Byte, ByVal EPCData As UInt16())
             ' The caller supplies the data; only the PC word is derived from NumBits and AFI.
-            InitMelleLioTag(NumBits, CreateGen2PC(EPCLengthToNumBytes(NumBits), mEnableDualTagAccessFIDRanges, AFI), EPCData)
+            InitMelleLioTag(NumBits, CreateGen2PC(EPCLengthToNumWords(NumBits), mEnableDualTagAccessFIDRanges, AFI), EPCData)
         End Sub
 
         Protected Sub New(ByVal NumBits As Integer, ByVal Gen2PC As UInt16, ByVal EPCData() As UInt16)

@@ -28,7 +28,7 @@ Namespace RenleTro.RFID.EPCglobal.TDS
 		Protected Sub New()
 		End Sub
 
-#Region "Initialisation (one job under the names the tag classes call)"
+#Region "Initialisation"
 
 		Protected Sub InitNonEPCTag(ByVal NumBits As Integer, ByVal Gen2PC As UInt16, ByVal EPCData As UInt16())
 			mGen2PC = Gen2PC
@@ -52,7 +52,7 @@ Namespace RenleTro.RFID.EPCglobal.TDS
 		End Sub
 
 		''' <summary>The size of a NumBits-long EPC in 16-bit words, the unit of the PC length field and of the data array.</summary>
-		Protected Shared Function EPCLengthToNumBytes(ByVal NumBits As Integer) As Integer
+		Protected Shared Function EPCLengthToNumWords(ByVal NumBits As Integer) As Integer
 			Return (NumBits + 15) \ 16
 		End Function
 
