@@ -37,7 +37,7 @@ Public Class TagTests
 	End Function
 
 	<Fact>
-	Public Sub Calvenex96Job()
+	Public Sub Calvenex96EncodesDecodesAndValidates()
 		Dim Tag As CALVENEX96 = NewCalvenex96()
 		Dim Back As CALVENEX96 = AssertDecodes(Tag)
 		For Each t As CALVENEX96 In {Tag, Back}
@@ -60,7 +60,7 @@ Public Class TagTests
 	End Sub
 
 	<Fact>
-	Public Sub BayTagJob()
+	Public Sub BayTagEncodesDecodesAndValidates()
 		Dim Tag As New CALVENEXBayTag("A", "B7", 5, 12, 34, 1)
 		Dim Back As CALVENEXBayTag = AssertDecodes(Tag)
 		For Each t As CALVENEXBayTag In {Tag, Back}
@@ -76,7 +76,7 @@ Public Class TagTests
 	End Sub
 
 	<Fact>
-	Public Sub EmployeeJob()
+	Public Sub EmployeeEncodesDecodesAndValidates()
 		Dim Tag As New CALVENEXEmployee("AB12")
 		Assert.Equal("AB12", Tag.BadgeId)
 		Assert.Equal("AB12", AssertDecodes(Tag).BadgeId)
@@ -89,7 +89,7 @@ Public Class TagTests
 	End Sub
 
 	<Fact>
-	Public Sub PlacardJob()
+	Public Sub PlacardEncodesDecodesAndValidates()
 		Dim Tag As New CALVENEXPlacard("Y7")
 		Assert.Equal("Y7", Tag.ColorCode)
 		Assert.Equal("Y7", AssertDecodes(Tag).ColorCode)
