@@ -45,7 +45,7 @@ Partial Public Class ReaderRevolution
         Protected mTagHex As String
 
         Public Sub New(ByVal PC As UInt16, ByVal EPC As UInt16())
-            mTagHex = PC.ToString("X4") & ":" & EPC.AsString("X4", "")
+            mTagHex = PC.ToString("X4") & TDSUtils.PcBitIdentifier & EPC.AsString("X4", "")
         End Sub
 
         Public Overrides ReadOnly Property UriTagPrefix() As String

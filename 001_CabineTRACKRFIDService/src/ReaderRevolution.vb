@@ -1601,7 +1601,7 @@ Partial Public Class ReaderRevolution
         Dim ant As EPCglobal.LLRP.AntennaConfiguration = EPCglobal.LLRP.AntennaConfiguration.NewAntennaConfiguration(AntennaId)
         ' With empty tables both index lookups give &HFFFF, and that value is what gets sent.
         ant.RFReceiver.Add(New RFReceiver(mRxSensitivityList.GetRxSensitivityIndex(RxSensitivity_dBm)))
-        ant.RFTransmitter.Add(New RFTransmitter(160, 1000, mTxPowerList.GetTxPowerIndex(TxPower_dBm)))
+        ant.RFTransmitter.Add(New RFTransmitter(TX_HOP_TABLE_DEFAULT_ID, 1000, mTxPowerList.GetTxPowerIndex(TxPower_dBm)))
         ' The same C1G2InventoryCommand instance is added to every antenna configuration built
         ' for one spec.
         ant.AirProtocolInventoryCommandSettings.Add(C1G2IC)
