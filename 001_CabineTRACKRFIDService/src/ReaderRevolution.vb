@@ -150,8 +150,7 @@ Partial Public Class ReaderRevolution
             Dim lookupPower_100thdBm As UInt16 = CUShort(Math.Round(LookupTxPower_dBm * 100, 0))
             Dim closestPower As UInt16 = FindClosestTxPower(lookupPower_100thdBm)
             ' An empty table gives &HFFFF, which comes back as 655.35 dBm.
-            Dim closestPower_dBm As Double = closestPower / 100
-            Return closestPower_dBm
+            Return closestPower / 100
         End Function
 
         ''' <summary>
@@ -402,12 +401,10 @@ Partial Public Class ReaderRevolution
                 lookupSensitivity = -ABSOLUTE_SENSITIVITY
             End If
 
-            Dim closestIndex As UInt16 = FindClosestRxSensitivity(lookupSensitivity)
+            Dim closestSensitivity As UInt16 = FindClosestRxSensitivity(lookupSensitivity)
             ' Converts the relative result back to dBm. An empty table gives -80 + 65535 =
             ' 65455.
-            Dim closestSensitivity As Int32 = ABSOLUTE_SENSITIVITY + closestIndex
-
-            Return closestSensitivity
+            Return ABSOLUTE_SENSITIVITY + closestSensitivity
         End Function
 
         ''' <summary>
@@ -984,9 +981,9 @@ Partial Public Class ReaderRevolution
         ' Every spec this class builds uses ROSPEC_ID, so existing specs are deleted before
         ' the new one is added. The delete and add results are not checked; only the enable
         ' result decides success.
-        Dim deleted As Boolean = DeleteAllSpecs()
+        DeleteAllSpecs()
         mCurrentROSpec = BuildROSpec(CInt(row.Payload))
-        Dim added As Boolean = Impinj.AddROSpec(mLLRPComm, mCurrentROSpec)
+        Impinj.AddROSpec(mLLRPComm, mCurrentROSpec)
 
         ' Specs are built Disabled, so nothing is read until this enable succeeds. A failed
         ' enable signals FailedEvent with NO_ADD_RO_SPEC.
@@ -994,11 +991,11 @@ Partial Public Class ReaderRevolution
             mContinuousInventory = True
             SetState(CtrlState.ReadTags)
 
-            Dim signaled As Boolean = row.CompletedEvent.Set()
+            row.CompletedEvent.Set()
         Else
             row.ErrorMessage = NO_ADD_RO_SPEC
 
-            Dim signaled As Boolean = row.FailedEvent.Set()
+            row.FailedEvent.Set()
         End If
     End Sub
 
@@ -1008,14 +1005,14 @@ Partial Public Class ReaderRevolution
     ''' running.
     ''' </summary>
     Private Sub ProcessInventoryStop(ByVal row As ControlMessage)
-        Dim changed As Boolean = mUpdateTimer.Change(Timeout.Infinite, Timeout.Infinite)
-        Dim stopped As Boolean = StopROSpec()
+        mUpdateTimer.Change(Timeout.Infinite, Timeout.Infinite)
+        StopROSpec()
         If mContinuousInventory Then
             mContinuousInventory = False
         Else
             row.ErrorMessage = "Inventory was not running."
         End If
-        Dim signaled As Boolean = row.CompletedEvent.Set()
+        row.CompletedEvent.Set()
     End Sub
 
     ''' <summary>
@@ -1065,10 +1062,10 @@ Partial Public Class ReaderRevolution
 
             Case ControlCommands.WriteTagStop
                 ' CompletedEvent is set only when a write was in progress.
-                Dim stopped As Boolean = StopROSpec()
+                StopROSpec()
                 If mWriting Then
                     mWriting = False
-                    Dim signaled As Boolean = row.CompletedEvent.Set()
+                    row.CompletedEvent.Set()
                 End If
             Case ControlCommands.ProcessTimeout
                 RaiseEvent RFIDProcessTimeout(Me)
@@ -1164,7 +1161,7 @@ Partial Public Class ReaderRevolution
                 ' This is checked first on every pass, so a stop is honoured before more
                 ' commands run. Specs are deleted while the connection is still open.
                 If TerminateEvent.WaitOne(0, False) Then ' exiting
-                    Dim stopped As Boolean = StopROSpec()
+                    StopROSpec()
                     mContinuousInventory = False
                     mWriting = False
                     exitLoop = True
@@ -1188,9 +1185,9 @@ Partial Public Class ReaderRevolution
                             Case 0, 1
                                 ' handled at the top of the loop
                             Case 2
-                                Dim propertiesRead As Boolean = GetReaderAntennaProperties()
+                                GetReaderAntennaProperties()
                             Case WaitHandle.WaitTimeout
-                                Dim propertiesRead As Boolean = GetReaderAntennaProperties()
+                                GetReaderAntennaProperties()
                         End Select
                     Else
                         InitializeConnection()
@@ -1711,7 +1708,7 @@ Partial Public Class ReaderRevolution
             End If
             If retVal Then
                 ' Its result does not affect whether configuration succeeds.
-                Dim propertiesRead As Boolean = GetReaderAntennaProperties()
+                GetReaderAntennaProperties()
             End If
             If Not retVal Then
                 ' A failed reset skips this log entry.
@@ -1966,11 +1963,11 @@ Partial Public Class ReaderRevolution
         Dim outMsg As Message = Nothing
         Dim error_ As ERROR_MESSAGE = Nothing
 
-        Dim sent As Boolean = mLLRPComm.SendMessage(Of Message)(readerConfigMsg, outMsg, error_)
+        mLLRPComm.SendMessage(Of Message)(readerConfigMsg, outMsg, error_)
         retVal = False
 
         ' Success requires a SET_READER_CONFIG_RESPONSE with M_Success. A reply of any other
-        ' type returns False without a log entry, and the sent flag is not consulted.
+        ' type returns False without a log entry, and SendMessage's result is not consulted.
         If outMsg IsNot Nothing Then
             Dim setReaderConfigurationResponse As SET_READER_CONFIG_RESPONSE = TryCast(outMsg, SET_READER_CONFIG_RESPONSE)
             If setReaderConfigurationResponse IsNot Nothing Then
@@ -1997,7 +1994,7 @@ Partial Public Class ReaderRevolution
         Dim outMsg As Message = Nothing
         Dim error_ As ERROR_MESSAGE = Nothing
 
-        Dim sent As Boolean = mLLRPComm.SendMessage(Of Message)(ien, outMsg, error_)
+        mLLRPComm.SendMessage(Of Message)(ien, outMsg, error_)
         retVal = False
 
         Dim impJResponse As IMPINJ_ENABLE_EXTENSIONS_RESPONSE
