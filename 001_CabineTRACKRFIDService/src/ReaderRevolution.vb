@@ -968,7 +968,7 @@ Partial Public Class ReaderRevolution
 
 #Region "Impinj Reader Control Operations"
 
-    Private Sub ProcessInventoryStart(ByVal row As ControlMessage)
+    Private Sub ProcessInventoryStart(ByVal message As ControlMessage)
         ' A new inventory starts with empty per-antenna sets and an empty pending queue. Every
         ' tag in the field is reported again, and nothing from a previous run is polled.
         For i As Integer = 1 To MAX_ANTENNAS
@@ -982,7 +982,7 @@ Partial Public Class ReaderRevolution
         ' the new one is added. The delete and add results are not checked; only the enable
         ' result decides success.
         DeleteAllSpecs()
-        mCurrentROSpec = BuildROSpec(CInt(row.Payload))
+        mCurrentROSpec = BuildROSpec(CInt(message.Payload))
         Impinj.AddROSpec(mLLRPComm, mCurrentROSpec)
 
         ' Specs are built Disabled, so nothing is read until this enable succeeds. A failed
@@ -991,11 +991,11 @@ Partial Public Class ReaderRevolution
             mContinuousInventory = True
             SetState(CtrlState.ReadTags)
 
-            row.CompletedEvent.Set()
+            message.CompletedEvent.Set()
         Else
-            row.ErrorMessage = NO_ADD_RO_SPEC
+            message.ErrorMessage = NO_ADD_RO_SPEC
 
-            row.FailedEvent.Set()
+            message.FailedEvent.Set()
         End If
     End Sub
 
@@ -1004,60 +1004,60 @@ Partial Public Class ReaderRevolution
     ''' flag. CompletedEvent is always set, and ErrorMessage notes when no inventory was
     ''' running.
     ''' </summary>
-    Private Sub ProcessInventoryStop(ByVal row As ControlMessage)
+    Private Sub ProcessInventoryStop(ByVal message As ControlMessage)
         mUpdateTimer.Change(Timeout.Infinite, Timeout.Infinite)
         StopROSpec()
         If mContinuousInventory Then
             mContinuousInventory = False
         Else
-            row.ErrorMessage = "Inventory was not running."
+            message.ErrorMessage = "Inventory was not running."
         End If
-        row.CompletedEvent.Set()
+        message.CompletedEvent.Set()
     End Sub
 
     ''' <summary>
     ''' Carries out a single queued command.
     ''' </summary>
-    ''' <param name="row">the command to carry out</param>
-    Private Sub ProcessCommand(ByVal row As ControlMessage)
-        Select Case row.Command
+    ''' <param name="message">the command to carry out</param>
+    Private Sub ProcessCommand(ByVal message As ControlMessage)
+        Select Case message.Command
             Case ControlCommands.InventoryStart
                 Try
-                    ProcessInventoryStart(row)
+                    ProcessInventoryStart(message)
                 Catch ex As Exception
                     ' The caller waits on these events, so a spec that cannot be built or
                     ' sent fails the command before ThreadMain logs the exception.
-                    row.ErrorMessage = String.Format(ERR_UNKNOWN_EXCEPTION_OCCURRED_IN, ex.Message)
-                    row.FailedEvent.Set()
+                    message.ErrorMessage = String.Format(ERR_UNKNOWN_EXCEPTION_OCCURRED_IN, ex.Message)
+                    message.FailedEvent.Set()
                     Throw
                 End Try
             Case ControlCommands.InventoryStop
-                ProcessInventoryStop(row)
+                ProcessInventoryStop(message)
             Case ControlCommands.TagRead
                 ' Reports that arrive while continuous inventory is off are dropped, including
                 ' ones already queued before a stop.
                 If mContinuousInventory Then
-                    CollectInventoryEPCData(CType(row.Payload, List(Of TagReportData)))
+                    CollectInventoryEPCData(CType(message.Payload, List(Of TagReportData)))
                 End If
             Case ControlCommands.ClearAntennaBuffer
                 Try
                     ' Payload is the antenna id. Ids outside 1..32 throw KeyNotFoundException,
                     ' which is caught here.
-                    mTagActivity(CUShort(row.Payload)).Clear()
-                    row.CompletedEvent.Set()
+                    mTagActivity(CUShort(message.Payload)).Clear()
+                    message.CompletedEvent.Set()
                 Catch ex As Exception
-                    row.ErrorMessage = ex.Message
-                    row.FailedEvent.Set()
+                    message.ErrorMessage = ex.Message
+                    message.FailedEvent.Set()
                 End Try
             Case ControlCommands.AntennaFault
                 ' Only configured antennas are flagged. GetReaderAntennaProperties may set
                 ' Connected back on its next read from the reader.
-                If mAntennaConfig.ContainsKey(CUShort(row.Payload)) Then
-                    mAntennaConfig.Item(CUShort(row.Payload)).Connected = False
+                If mAntennaConfig.ContainsKey(CUShort(message.Payload)) Then
+                    mAntennaConfig.Item(CUShort(message.Payload)).Connected = False
                 End If
 
                 ' This is logged for any antenna id, configured or not.
-                Log(LogLevel.Fatal, "CabineTRACK.Devices.Impinj::CollectAntennaFAultStatus - Detected antenna fault in antenna {0}.", CUShort(row.Payload).ToString())
+                Log(LogLevel.Fatal, "CabineTRACK.Devices.Impinj::CollectAntennaFAultStatus - Detected antenna fault in antenna {0}.", CUShort(message.Payload).ToString())
             Case ControlCommands.WriteTagStart
 
             Case ControlCommands.WriteTagStop
@@ -1065,7 +1065,7 @@ Partial Public Class ReaderRevolution
                 StopROSpec()
                 If mWriting Then
                     mWriting = False
-                    row.CompletedEvent.Set()
+                    message.CompletedEvent.Set()
                 End If
             Case ControlCommands.ProcessTimeout
                 RaiseEvent RFIDProcessTimeout(Me)
@@ -1432,14 +1432,14 @@ Partial Public Class ReaderRevolution
         tagReportContentSelector.EnableTagSeenCount = True
         Dim epcMemSelector As New C1G2EPCMemorySelector(True, True)
         tagReportContentSelector.SubParameters.Add(epcMemSelector)
-        Dim impinjSerTIDMode As New ImpinjTagReportContentSelector
-        impinjSerTIDMode.SubParameters.Add(New ImpinjEnableSerializedTID(ImpinjSerializedTIDMode.Enabled))
+        Dim impinjReportSelector As New ImpinjTagReportContentSelector
+        impinjReportSelector.SubParameters.Add(New ImpinjEnableSerializedTID(ImpinjSerializedTIDMode.Enabled))
         Dim reportSpec As New ROReportSpec(ROReportTriggerType.Upon_N_Tags_Or_End_Of_ROSpec, 1)
         reportSpec.SubParameters.Add(tagReportContentSelector)
         ' Serialized TID reporting is added for every mode of 2 or above, including values
         ' past 4.
         If ReaderMode >= 2 Then
-            reportSpec.SubParameters.Add(impinjSerTIDMode)
+            reportSpec.SubParameters.Add(impinjReportSelector)
         End If
 
         ' Create the ROSpec
@@ -1615,22 +1615,22 @@ Partial Public Class ReaderRevolution
                 Return
             End If
             Try
-                For Each TagActivity As TagActivity In TagList
-                    Dim epc As String = TagActivity.EPCTag
-                    Dim calvenex As CALVENEXEmployee = TryCast(TagActivity.EPCTag, CALVENEXEmployee)
+                For Each activity As TagActivity In TagList
+                    Dim epc As String = activity.EPCTag
+                    Dim calvenex As CALVENEXEmployee = TryCast(activity.EPCTag, CALVENEXEmployee)
                     ' CALVENEXEmployee entries bypass the per-antenna set and are queued on every
                     ' report. Other EPCs are queued only the first time they appear on that
                     ' antenna since the last clear.
                     If calvenex IsNot Nothing Then
                         SyncLock mTagActivityList
-                            mTagActivityList.Enqueue(TagActivity)
+                            mTagActivityList.Enqueue(activity)
                         End SyncLock
-                    ElseIf mTagActivity(TagActivity.Antenna).ContainsKey(epc) = False Then
+                    ElseIf mTagActivity(activity.Antenna).ContainsKey(epc) = False Then
                         ' Keyed by EPC. The same EPC seen on another antenna is tracked
                         ' separately and queued again.
-                        mTagActivity(TagActivity.Antenna).Add(epc, epc)
+                        mTagActivity(activity.Antenna).Add(epc, epc)
                         SyncLock mTagActivityList
-                            mTagActivityList.Enqueue(TagActivity)
+                            mTagActivityList.Enqueue(activity)
                         End SyncLock
                     End If
                 Next
@@ -1869,7 +1869,7 @@ Partial Public Class ReaderRevolution
         Return retVal
     End Function
 
-    Private Function ConnectLLRPReader(ByVal SerialNumber As String) As Boolean
+    Private Function ConnectLLRPReader(ByVal ReaderId As String) As Boolean
         ' Handlers are attached only when a new LLRPComm is created. Reusing the existing one
         ' closes it first without attaching again, so each handler is registered once per
         ' instance.
@@ -1881,7 +1881,7 @@ Partial Public Class ReaderRevolution
         Else
             mLLRPComm.Close()
         End If
-        Return mLLRPComm.Connect(SerialNumber)
+        Return mLLRPComm.Connect(ReaderId)
     End Function
 
     Private Sub SetDisconnected()
@@ -1951,11 +1951,11 @@ Partial Public Class ReaderRevolution
         ' DEFAULT_TX_POWER. A Double is snapped to the nearest table entry, while a UInt16
         ' must match exactly or gives &HFFFF.
         antConfig.RFTransmitter.Add(New RFTransmitter(TX_HOP_TABLE_DEFAULT_ID, 1000, txPowerIndex))
-        Dim grp As New C1G2InventoryCommand(True)
-        grp.SubParameters.Add(New C1G2RFControl(0, 0))
-        grp.SubParameters.Add(New C1G2SingulationControl(0, 0, 0))
-        grp.SubParameters.Add(New ImpinjInventorySearchMode(ImpinjInventorySearchType.DualTarget))
-        antConfig.AirProtocolInventoryCommandSettings.Add(grp)
+        Dim inventoryCmd As New C1G2InventoryCommand(True)
+        inventoryCmd.SubParameters.Add(New C1G2RFControl(0, 0))
+        inventoryCmd.SubParameters.Add(New C1G2SingulationControl(0, 0, 0))
+        inventoryCmd.SubParameters.Add(New ImpinjInventorySearchMode(ImpinjInventorySearchType.DualTarget))
+        antConfig.AirProtocolInventoryCommandSettings.Add(inventoryCmd)
         Dim readerConfigMsg As SET_READER_CONFIG = SET_READER_CONFIG.NewSET_READER_CONFIG(0, True)
         readerConfigMsg.SubParameters.Add(eventNotificationSpec)
         readerConfigMsg.SubParameters.Add(antConfig)
@@ -1988,25 +1988,25 @@ Partial Public Class ReaderRevolution
 
     Protected Function EnableImpinjExtensions() As Boolean
         Dim retVal As Boolean
-        Dim ien As IMPINJ_ENABLE_EXTENSIONS
-        ien = IMPINJ_ENABLE_EXTENSIONS.NewIMPINJ_ENABLE_EXTENSIONS(LLRP_MSG_ID_IMPINJ_ENABLE_EXTENSIONS)
+        Dim enableExtensionsMsg As IMPINJ_ENABLE_EXTENSIONS
+        enableExtensionsMsg = IMPINJ_ENABLE_EXTENSIONS.NewIMPINJ_ENABLE_EXTENSIONS(LLRP_MSG_ID_IMPINJ_ENABLE_EXTENSIONS)
 
         Dim outMsg As Message = Nothing
         Dim error_ As ERROR_MESSAGE = Nothing
 
-        mLLRPComm.SendMessage(Of Message)(ien, outMsg, error_)
+        mLLRPComm.SendMessage(Of Message)(enableExtensionsMsg, outMsg, error_)
         retVal = False
 
-        Dim impJResponse As IMPINJ_ENABLE_EXTENSIONS_RESPONSE
+        Dim enableExtensionsResponse As IMPINJ_ENABLE_EXTENSIONS_RESPONSE
         ' As in SetReaderConfiguration, only an IMPINJ_ENABLE_EXTENSIONS_RESPONSE with
         ' M_Success counts. A reply of another type returns False without logging.
         If outMsg IsNot Nothing Then
-            impJResponse = TryCast(outMsg, IMPINJ_ENABLE_EXTENSIONS_RESPONSE)
-            If impJResponse IsNot Nothing Then
-                If impJResponse.LLRPStatus.StatusCode = StatusCode.M_Success Then
+            enableExtensionsResponse = TryCast(outMsg, IMPINJ_ENABLE_EXTENSIONS_RESPONSE)
+            If enableExtensionsResponse IsNot Nothing Then
+                If enableExtensionsResponse.LLRPStatus.StatusCode = StatusCode.M_Success Then
                     retVal = True
                 Else
-                    Log(LogLevel.Error, ERR_ENABLE_IMPINJ_EXT_TEMPLATE, StringFromLLRPStatus(impJResponse.LLRPStatus))
+                    Log(LogLevel.Error, ERR_ENABLE_IMPINJ_EXT_TEMPLATE, StringFromLLRPStatus(enableExtensionsResponse.LLRPStatus))
                 End If
             End If
         ElseIf error_ IsNot Nothing Then
