@@ -419,7 +419,7 @@ Imports RenleTro.Utility.ArrayEx
   Public ReadOnly Property ItemNumericValue() As UInt64
     Get
       ' Extract the encoded value
-      Return CType(GetNumericField("ItemNumber", 4, 40, MinItemNumericValue, MaxItemNumericValue), UInt64)
+      Return GetNumericField("ItemNumber", 4, 40, MinItemNumericValue, MaxItemNumericValue)
     End Get
   End Property
 
@@ -714,7 +714,7 @@ Imports RenleTro.Utility.ArrayEx
     If EPCData.Length <> 6 Then Return Nothing
     ' An AFI outside &H10 to &H12 would make the constructor throw ArgumentException.
     If PCToAFI(Gen2PC) < &H10 OrElse &H12 < PCToAFI(Gen2PC) Then Return Nothing
-    Return TryCast(New CALVENEX96(Gen2PC, EPCData), CALVENEX96)
+    Return New CALVENEX96(Gen2PC, EPCData)
   End Function
 
   ''' <summary>

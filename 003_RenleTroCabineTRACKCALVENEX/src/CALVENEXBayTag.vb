@@ -378,7 +378,7 @@ Public Class CALVENEXBayTag
 
         ' A PC whose bit count is not 96 makes the constructor throw ArgumentException, and
         ' that exception is not caught here.
-        Return TryCast(New CALVENEXBayTag(Gen2PC, EPCData), CALVENEXBayTag)
+        Return New CALVENEXBayTag(Gen2PC, EPCData)
 
     End Function
 
@@ -388,7 +388,7 @@ Public Class CALVENEXBayTag
 
         ' Unlike the PC-based Try methods, this passes on the exceptions ParseTagEncodingURI
         ' throws; only a null or empty string returns Nothing.
-        Return TryCast(CALVENEXBayTag.ParseTagEncodingURI(RawURI), CALVENEXBayTag)
+        Return CALVENEXBayTag.ParseTagEncodingURI(RawURI)
 
     End Function
 
