@@ -91,8 +91,8 @@ Imports RenleTro.Utility.ArrayEx
   Public Const MinProcCode As Byte = 0
   Public Const MaxProcCode As Byte = 7
   ''' <summary>
-  ''' These lengths count the W or X prefix, matching the literal 7 and 13 checks in
-  ''' EncodeItemNumber.
+  ''' These lengths count the W or X prefix; EncodeItemNumber checks the item number's length
+  ''' against them.
   ''' </summary>
   Public Const MinItemRefLength As Integer = 7
   Public Const MaxItemRefLength As Integer = 13
@@ -695,9 +695,9 @@ Imports RenleTro.Utility.ArrayEx
     ' Word 0 is the Gen2PC and words 1 to 6 are the EPC: 6 × 16 = 96 bits = NumBits. Any other
     ' length returns Nothing.
     If [Data] Is Nothing Then Return Nothing
-    If [Data].Length <> 7 Then Return Nothing
+    If [Data].Length <> MelleLioTag.MaxEncodingLength Then Return Nothing
     Dim Gen2PC As UInt16 = [Data](0)
-    Dim epc() As UInt16 = GetSubset([Data], 1, 6)
+    Dim epc() As UInt16 = GetSubset([Data], 1, MelleLioTag.MaxEncodingLength - 1)
     Return CALVENEX96.TryConvertTagDataToCALVENEX96(Gen2PC, epc)
   End Function
 
@@ -711,7 +711,7 @@ Imports RenleTro.Utility.ArrayEx
                                                   ByVal EPCData() As UInt16) As CALVENEX96
 
     If EPCData Is Nothing Then Return Nothing
-    If EPCData.Length <> 6 Then Return Nothing
+    If EPCData.Length <> MelleLioTag.EncodingLength Then Return Nothing
     ' An AFI outside &H10 to &H12 would make the constructor throw ArgumentException.
     If PCToAFI(Gen2PC) < &H10 OrElse &H12 < PCToAFI(Gen2PC) Then Return Nothing
     Return New CALVENEX96(Gen2PC, EPCData)
@@ -974,7 +974,7 @@ Imports RenleTro.Utility.ArrayEx
   ''' <returns>True if the station id is valid; otherwise false.</returns>
   Public Shared Function IsValidStationId(ByVal StationId As Byte) As Boolean
     ' Same bounds as MinStationId and MaxStationId.
-    If (StationId < 1 Or 31 < StationId) Then
+    If (StationId < MinStationId Or MaxStationId < StationId) Then
       Return False
     End If
     Return True
@@ -1027,7 +1027,7 @@ Imports RenleTro.Utility.ArrayEx
     ' Test item numeric value range.
     Dim itemNumericValue As UInt64 = EncodedItemNumber And &HFFFFFFFFFF
     ' The 40 low bits can hold up to 1099511627775, so anything above twelve nines is rejected.
-    If (itemNumericValue < 0 Or 999999999999 < itemNumericValue) Then
+    If (itemNumericValue < MinItemNumericValue Or MaxItemNumericValue < itemNumericValue) Then
       isValid = False
     End If
 
@@ -1040,10 +1040,10 @@ Imports RenleTro.Utility.ArrayEx
   ''' to 1, placed at bit 40.
   ''' </summary>
   Protected Shared Function EncodeItemNumber(ByVal ItemNumber As String) As UInt64
-    If ItemNumber.Length < 7 Then
+    If ItemNumber.Length < MinItemRefLength Then
       Throw New EPCFieldInvalidException(EncodingScheme, "ItemNumber", ItemNumber, "Item Number value is too small.")
 
-    ElseIf ItemNumber.Length > 13 Then
+    ElseIf ItemNumber.Length > MaxItemRefLength Then
       Throw New EPCFieldInvalidException(EncodingScheme, "ItemNumber", ItemNumber, "Item Number value is too large.")
     End If
 
@@ -1079,7 +1079,7 @@ Imports RenleTro.Utility.ArrayEx
     End If
 
     ' Test the numeric value range.
-    If enc < 0 Or 999999999999 < enc Then
+    If enc < MinItemNumericValue Or MaxItemNumericValue < enc Then
       Throw New EPCFieldInvalidException(EncodingScheme, "ItemNumber", ItemNumber, MinItemNumericValue, MaxItemNumericValue)
     End If
 
@@ -1102,7 +1102,7 @@ Imports RenleTro.Utility.ArrayEx
 
     Dim result As String
     Dim enc As UInt64 = EncodedItemNumber And &HFFFFFFFFFF
-    If enc < 0 Or 999999999999 < enc Then
+    If enc < MinItemNumericValue Or MaxItemNumericValue < enc Then
       Throw New EPCFieldInvalidException(EncodingScheme, "Item Number", EncodedItemNumber, "Item Number numeric value is out of range.")
     End If
 

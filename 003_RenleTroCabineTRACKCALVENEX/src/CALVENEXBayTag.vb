@@ -149,10 +149,10 @@ Public Class CALVENEXBayTag
                    ByVal AntennaConfig As UInt16 _
                    )
 
-        ' The value &H83 is the same one IsValidGen2PC requires as the AFI, and the minimum
-        ' header and subheader constants are the only values IsValid accepts.
+        ' DSFID.AWCDOORBAY is the AFI that IsValidGen2PC requires, and the minimum header and
+        ' subheader constants are the only values IsValid accepts.
         MyBase.New(CALVENEXBayTag.NumBits, _
-                   &H83, _
+                   DSFID.AWCDOORBAY, _
                    CALVENEXBayTag.MinHeaderValue, _
                    CALVENEXBayTag.MinSubHeaderValue)
 
@@ -233,10 +233,10 @@ Public Class CALVENEXBayTag
     ''' </summary>
     Public Property Bay As Byte
         Get
-            Return CByte(MyBase.GetPropertyNumeric("Bay", 52, 7, 0, 127))
+            Return CByte(MyBase.GetPropertyNumeric("Bay", 52, 7, MinBay, MaxBay))
         End Get
         Set(value As Byte)
-            MyBase.SetPropertyNumeric("Bay", 52, 7, 0, 127, value)
+            MyBase.SetPropertyNumeric("Bay", 52, 7, MinBay, MaxBay, value)
         End Set
     End Property
 
@@ -250,28 +250,28 @@ Public Class CALVENEXBayTag
 
     Public Property Shelf As Byte
         Get
-            Return CByte(MyBase.GetPropertyNumeric("Shelf", 59, 7, 0, 127))
+            Return CByte(MyBase.GetPropertyNumeric("Shelf", 59, 7, MinShelf, MaxShelf))
         End Get
         Set(value As Byte)
-            MyBase.SetPropertyNumeric("Shelf", 59, 7, 0, 127, value)
+            MyBase.SetPropertyNumeric("Shelf", 59, 7, MinShelf, MaxShelf, value)
         End Set
     End Property
 
     Public Property Slot As UInt16
         Get
-            Return CUShort(MyBase.GetPropertyNumeric("Slot", 66, 10, 0, 1023))
+            Return CUShort(MyBase.GetPropertyNumeric("Slot", 66, 10, MinSlot, MaxSlot))
         End Get
         Set(value As UInt16)
-            MyBase.SetPropertyNumeric("Slot", 66, 10, 0, 1023, value)
+            MyBase.SetPropertyNumeric("Slot", 66, 10, MinSlot, MaxSlot, value)
         End Set
     End Property
 
     Public Property AntennaConfig As UInt16
         Get
-            Return CUShort(MyBase.GetPropertyNumeric("AntennaConfig", 76, 16, 0, 65535))
+            Return CUShort(MyBase.GetPropertyNumeric("AntennaConfig", 76, 16, MinAntennaConfig, MaxAntennaConfig))
         End Get
         Set(value As UInt16)
-            MyBase.SetPropertyNumeric("AntennaConfig", 76, 16, 0, 65535, value)
+            MyBase.SetPropertyNumeric("AntennaConfig", 76, 16, MinAntennaConfig, MaxAntennaConfig, value)
         End Set
     End Property
 
@@ -343,10 +343,10 @@ Public Class CALVENEXBayTag
         ' The aisle is validated from its raw 16-bit value, like the warehouse before it,
         ' because its getter would throw on an invalid pattern.
         If ChecksOut Then ChecksOut = CALVENEXBayTag.IsAisleValid(Me.GetPropertyNumeric("Aisle", 36, 16))
-        If ChecksOut Then ChecksOut = Me.CheckPropertyNumericRange("Bay", 52, 7, 0, 127)
-        If ChecksOut Then ChecksOut = Me.CheckPropertyNumericRange("Shelf", 59, 7, 0, 127)
-        If ChecksOut Then ChecksOut = Me.CheckPropertyNumericRange("Slot", 66, 10, 0, 1023)
-        If ChecksOut Then ChecksOut = Me.CheckPropertyNumericRange("AntennaConfig", 76, 16, 0, 65535)
+        If ChecksOut Then ChecksOut = Me.CheckPropertyNumericRange("Bay", 52, 7, MinBay, MaxBay)
+        If ChecksOut Then ChecksOut = Me.CheckPropertyNumericRange("Shelf", 59, 7, MinShelf, MaxShelf)
+        If ChecksOut Then ChecksOut = Me.CheckPropertyNumericRange("Slot", 66, 10, MinSlot, MaxSlot)
+        If ChecksOut Then ChecksOut = Me.CheckPropertyNumericRange("AntennaConfig", 76, 16, MinAntennaConfig, MaxAntennaConfig)
 
         Return ChecksOut
 
@@ -359,12 +359,12 @@ Public Class CALVENEXBayTag
 
         If Data Is Nothing Then Return Nothing
 
-        If Data.Length <> 7 Then Return Nothing
+        If Data.Length <> MelleLioTag.MaxEncodingLength Then Return Nothing
 
         Dim Gen2PC As UInt16 = Data(0)
 
         ' The six words after the PC give the 96 EPC bits.
-        Dim EPCData As UInt16() = Data.GetSubset(1, 6)
+        Dim EPCData As UInt16() = Data.GetSubset(1, MelleLioTag.MaxEncodingLength - 1)
 
         Return TryConvertTagDataToCALVENEXBayTag(Gen2PC, EPCData)
 
@@ -374,7 +374,7 @@ Public Class CALVENEXBayTag
 
         If EPCData Is Nothing Then Return Nothing
 
-        If EPCData.Length <> 6 Then Return Nothing
+        If EPCData.Length <> MelleLioTag.EncodingLength Then Return Nothing
 
         ' A PC whose bit count is not 96 makes the constructor throw ArgumentException, and
         ' that exception is not caught here.
@@ -565,7 +565,7 @@ Public Class CALVENEXBayTag
 
         Select Case Gen2PC.GetAFI
 
-            Case Is <> &H83S
+            Case Is <> DSFID.AWCDOORBAY
 
                 Return False
 
