@@ -554,8 +554,7 @@ Imports RenleTro.Utility.ArrayEx
     Get
       ' The plant code is padded to two digits; plant 5 with W1234567 gives "05W1234567". The
       ' maximum plant code of 31 never needs more than two.
-      Dim plant As Byte = Me.PlantCode
-      Return plant.ToString("00") & Me.ItemNumber
+      Return Me.PlantCode.ToString("00") & Me.ItemNumber
     End Get
   End Property
 
@@ -788,7 +787,7 @@ Imports RenleTro.Utility.ArrayEx
   Public Shared Function TryConvertRawURIToEPCEncoding(ByVal RawURI As String) As EPCEncoding
     Try
       Dim e As EPCEncoding = Nothing
-      Dim r As Boolean = EPCEncoding.TryParse(RawURI, e)
+      EPCEncoding.TryParse(RawURI, e)
       Return e
     Catch ex As Exception
       Return Nothing
@@ -942,7 +941,7 @@ Imports RenleTro.Utility.ArrayEx
     If Not IsValidGen2PC_UserMemoryBit(Gen2PC) Then Return False
     afi = PCToAFI(Gen2PC)
     Try
-      Dim fv As FilterValues = AFIToFilterValue(afi)
+      AFIToFilterValue(afi)
     Catch ex As Exception
       Return False
     End Try
@@ -959,7 +958,7 @@ Imports RenleTro.Utility.ArrayEx
     ' The item number is valid only if it encodes without an exception. A Nothing argument also
     ' yields False.
     Try
-      Dim v As ULong = EncodeItemNumber(ItemNumber)
+      EncodeItemNumber(ItemNumber)
     Catch ex As Exception
       Return False
     End Try
@@ -1059,7 +1058,6 @@ Imports RenleTro.Utility.ArrayEx
       Case Else : Throw New EPCFieldInvalidException(EncodingScheme, "ItemNumber", ItemNumber, "Item Number does not begin with a valid item alpha-code prefix.")
     End Select
 
-    Dim bits As UInt64
     Dim enc As ULong = 0
     Dim valid As Boolean
 
@@ -1084,10 +1082,7 @@ Imports RenleTro.Utility.ArrayEx
     End If
 
     ' COMPOSE THE ENCODING
-    bits = (CType(groupNumericValue, ULong) << 40) Or enc
-
-    ' Return the results of the encoding process.
-    Return bits
+    Return (CType(groupNumericValue, ULong) << 40) Or enc
   End Function
 
   Protected Shared Function DecodeItemNumber(ByVal EncodedItemNumber As UInt64) As String
