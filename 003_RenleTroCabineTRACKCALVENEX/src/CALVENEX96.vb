@@ -932,10 +932,10 @@ Imports RenleTro.Utility.ArrayEx
   ''' <returns>True if the value is valid; otherwise returns False.</returns>
   Public Shared Function IsValidGen2PC(ByVal Gen2PC As UInt16) As Boolean
     Dim afi As Byte
-    Dim utn As Integer = PCToAFI(Gen2PC)
+    Dim pcAfi As Integer = PCToAFI(Gen2PC)
     ' Only the AFIs &H10 to &H12 (SingleItem, Grouping, Pallet) pass this check, the same ones
     ' the raw-data constructor accepts.
-    If utn < &H10 OrElse &H12 < utn Then Return False
+    If pcAfi < &H10 OrElse &H12 < pcAfi Then Return False
 
     ' User/Memory - Bit-9: Reserved value is 0 for this specific encode version.
     If Not IsValidGen2PC_UserMemoryBit(Gen2PC) Then Return False
@@ -1050,11 +1050,11 @@ Imports RenleTro.Utility.ArrayEx
     Dim itemAlphaCode As Char = ItemNumber.ElementAt(0)
 
     ' Convert the item alpha-code character to numeric equivalent
-    Dim groupNumericValue As Byte = &H0
+    Dim itemAlphaCodeValue As Byte = &H0
     ' The prefix is case-sensitive; a lowercase w or x is rejected.
     Select Case itemAlphaCode
-      Case "W"c : groupNumericValue = &H0
-      Case "X"c : groupNumericValue = &H1
+      Case "W"c : itemAlphaCodeValue = &H0
+      Case "X"c : itemAlphaCodeValue = &H1
       Case Else : Throw New EPCFieldInvalidException(EncodingScheme, "ItemNumber", ItemNumber, "Item Number does not begin with a valid item alpha-code prefix.")
     End Select
 
@@ -1082,7 +1082,7 @@ Imports RenleTro.Utility.ArrayEx
     End If
 
     ' COMPOSE THE ENCODING
-    Return (CType(groupNumericValue, ULong) << 40) Or enc
+    Return (CType(itemAlphaCodeValue, ULong) << 40) Or enc
   End Function
 
   Protected Shared Function DecodeItemNumber(ByVal EncodedItemNumber As UInt64) As String

@@ -406,11 +406,11 @@ Public Class CALVENEXBayTag
 
             ' Builds a hex string of the form PPPP:EEEE… from the PC as four hex digits, then
             ' a colon, then each EPC word as four hex digits with no separator.
-            Dim HexWithoutSgtin As String = String.Concat(Gen2PC.ToString("X4"), ":", EPCData.AsString("X4", ""))
+            Dim tagHex As String = String.Concat(Gen2PC.ToString("X4"), ":", EPCData.AsString("X4", ""))
 
             Dim Encoding As EPCEncoding = Nothing
 
-            EPCEngine.ParseTagDataHex(HexWithoutSgtin, Encoding)
+            EPCEngine.ParseTagDataHex(tagHex, Encoding)
 
             Return Encoding
 
@@ -470,8 +470,8 @@ Public Class CALVENEXBayTag
         ' at the end.
         If Regex.IsMatch(Uri, Parsing.CALVENEXBayTagTagEncodingRegexPattern) Then
 
-            Dim rhs As String() = Nothing
-            Dim lhs As String() = Nothing
+            Dim parts As String() = Nothing
+            Dim fields As String() = Nothing
 
             Dim Warehouse As String
 
@@ -487,18 +487,18 @@ Public Class CALVENEXBayTag
 
             ' Splits off the scheme-specific part, then breaks its filter-value section into
             ' the dot-separated elements; the Parsing constants give each field's position.
-            rhs = Uri.Split(Strings.SchemeSpecificPartsDelimiter)
-            lhs = rhs(Parsing.SchemeSpecificPartFilterValueSection).Split(Strings.FilterValueSectionElementsDelimiter)
+            parts = Uri.Split(Strings.SchemeSpecificPartsDelimiter)
+            fields = parts(Parsing.SchemeSpecificPartFilterValueSection).Split(Strings.FilterValueSectionElementsDelimiter)
 
-            Warehouse = lhs(Parsing.BayTagWarehouseSectionIndex)
-            Aisle = lhs(Parsing.BayTagAisleSectionIndex)
+            Warehouse = fields(Parsing.BayTagWarehouseSectionIndex)
+            Aisle = fields(Parsing.BayTagAisleSectionIndex)
 
             ' Numeric elements are parsed as decimal text, e.g. "05" gives 5 and "034" gives
             ' 34.
-            Bay = CByte(lhs(Parsing.BayTagBayIndex))
-            Shelf = CByte(lhs(Parsing.BayTagShelfIndex))
-            Slot = CUShort(lhs(Parsing.BayTagSlotIndex))
-            AntennaConfig = CUShort(lhs(Parsing.BayTagAntennaConfigIndex))
+            Bay = CByte(fields(Parsing.BayTagBayIndex))
+            Shelf = CByte(fields(Parsing.BayTagShelfIndex))
+            Slot = CUShort(fields(Parsing.BayTagSlotIndex))
+            AntennaConfig = CUShort(fields(Parsing.BayTagAntennaConfigIndex))
 
             Try
 
@@ -656,13 +656,13 @@ Public Class CALVENEXBayTag
     ''' </summary>
     Protected Shared Function DecodeWarehouse(ByVal EncodedWarehouse As UInt64) As String
 
-        Dim br As ByteWriter = New ByteWriter
+        Dim bw As ByteWriter = New ByteWriter
 
-        br.Write(CByte(CLng(EncodedWarehouse) And &HFF))
+        bw.Write(CByte(CLng(EncodedWarehouse) And &HFF))
 
         ' Whitespace is trimmed and NULs are removed before matching, so padding bytes never
         ' reach the pattern check.
-        Dim EncodedString As String = Encoding.UTF8.GetString(br.ReadBuffer, 0, br.ReadBuffer.Length).Trim().Replace(Chr(0), "")
+        Dim EncodedString As String = Encoding.UTF8.GetString(bw.ReadBuffer, 0, bw.ReadBuffer.Length).Trim().Replace(Chr(0), "")
 
         If Not Regex.IsMatch(EncodedString, Patterns.NumericWarehouseRefPattern) Then
             Throw New CTCodingException(CALVENEXBayTag.EncodingScheme, "Warehouse", EncodedWarehouse, "Decoded warehouse reference is outside the permitted range for this field.")
