@@ -769,7 +769,6 @@ Imports RenleTro.Utility.ArrayEx
       ' The PC and each EPC word are written as four hex digits with no separator. One PC word
       ' plus six EPC words gives 28 characters.
       Dim tagHex As String = Gen2PC.ToString("X4") & _
-                             String.Empty & _
                              Utility.ArrayEx.AsString(EPCData, "X4", "")
       epc = Nothing
       EPCEncoding.TryParseTagHex(tagHex, epc)

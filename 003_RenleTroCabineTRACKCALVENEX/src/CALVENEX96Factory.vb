@@ -23,7 +23,7 @@ Public Class CALVENEX96Factory
 
     Public Shared ReadOnly Property Instance() As CALVENEX96Factory
         Get
-            Return Global.RenleTro.CabineTRACK.CALVENEX.CALVENEX96Factory.mInstance
+            Return mInstance
         End Get
 
     End Property 'Instance
@@ -31,7 +31,7 @@ Public Class CALVENEX96Factory
     Public Shared Sub Register()
         ' Registers the shared instance with NonEPCTagFactory, not a new object, so the factory
         ' that is registered is always the one that Instance returns.
-        RenleTro.RFID.EPCglobal.TDS.NonEPCTagFactory.RegisterTagFactory(Global.RenleTro.CabineTRACK.CALVENEX.CALVENEX96Factory.mInstance)
+        RenleTro.RFID.EPCglobal.TDS.NonEPCTagFactory.RegisterTagFactory(mInstance)
 
     End Sub
 
