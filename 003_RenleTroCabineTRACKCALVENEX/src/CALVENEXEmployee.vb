@@ -517,7 +517,7 @@ Public Class CALVENEXEmployee
             Dim tEnc As EPCEncoding = Nothing
             ' The Boolean result is not consulted. The returned value comes from the ByRef
             ' output alone.
-            Dim isParsable As Boolean = EPCEncoding.TryParse(srcLine, tEnc)
+            EPCEncoding.TryParse(srcLine, tEnc)
             ' Whatever TryParse left in tEnc is returned.
             Return tEnc
 
@@ -569,8 +569,8 @@ Public Class CALVENEXEmployee
         Try
             ' Starts as Nothing so a failed parse returns Nothing.
             Dim tEnc As EPCEncoding = Nothing
-            ' isParsable is assigned but never read. The result depends only on tEnc.
-            Dim isParsable As Boolean = EPCEncoding.TryParseRawURI(RawURI, tEnc)
+            ' The Boolean return is discarded. The result depends only on tEnc.
+            EPCEncoding.TryParseRawURI(RawURI, tEnc)
             ' Returns the parsed encoding, or Nothing if TryParseRawURI left it that way.
             Return tEnc
         Catch ex As Exception
@@ -625,10 +625,9 @@ Public Class CALVENEXEmployee
             allSeparate = Uri.Split(New Char() {":"c})
             ' Index 4 is the body, for example "1.1.AB12". The regex match above guarantees
             ' that this segment exists.
-            Dim withoutEncodingScheme As String = allSeparate(4)
             ' "1.1.AB12" splits into "1", "1" and "AB12". The body pattern allows no extra
             ' dots, so there are always exactly three elements.
-            pcMajMinNum = withoutEncodingScheme.Split(New Char() {"."c})
+            pcMajMinNum = allSeparate(4).Split(New Char() {"."c})
 
             '
             ' Get the two implied numbers as unsigned 8-bit values, 
@@ -902,9 +901,8 @@ Public Class CALVENEXEmployee
         ' Wraps the padded bytes so they can be read as one number.
         encodedBadge = New Utility.ByteReader(badgeBytes)
         ' One 64-bit read turns the padded bytes into the field value.
-        Dim numericBadge As ULong = encodedBadge.ReadULong()
         ' This value is what the setter stores and what DecodeBadgeId later reverses.
-        Return numericBadge
+        Return encodedBadge.ReadULong()
 
     End Function
 

@@ -64,8 +64,7 @@ Public Class CALVENEXEmployeeFactory
                                      ByVal EPCData() As UInt16) As NonEPCTag
         ' The checksum is checked first, so a corrupt header never reaches the CALVENEXEmployee
         ' constructor.
-        Dim b2Valid As Boolean = BitOperations.IsValidGen2PCChecksum(Gen2PC)
-        If Not b2Valid Then
+        If Not BitOperations.IsValidGen2PCChecksum(Gen2PC) Then
             Return Nothing
         End If
 

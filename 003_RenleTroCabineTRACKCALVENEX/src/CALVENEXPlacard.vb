@@ -249,13 +249,10 @@ Partial Public Class CALVENEXPlacard
     ''' it.
     ''' </summary>
     Public Overrides Function GetEncodingString() As String
-        Dim encoding As String =
-            String.Format(Resources.GetExString(NameOf(Resources.Ex_Format_TEConstruction)),
-                          Me.Header,
-                          Me.SuperHeader,
-                          Me.ColorCodeRef)
-
-        Return encoding
+        Return String.Format(Resources.GetExString(NameOf(Resources.Ex_Format_TEConstruction)),
+                             Me.Header,
+                             Me.SuperHeader,
+                             Me.ColorCodeRef)
     End Function
 
 #Region " Comparison "
@@ -426,7 +423,7 @@ Partial Public Class CALVENEXPlacard
             ' encoding; ret carries the outcome either way.
             ret = Nothing
 
-            Dim success As Boolean = TryConvertTagHexToEPCEncoding(tagHex, ret)
+            TryConvertTagHexToEPCEncoding(tagHex, ret)
 
             Return ret
         Catch exc As Exception
@@ -453,7 +450,7 @@ Partial Public Class CALVENEXPlacard
             Dim instance As EPCEncoding = Nothing
             ' This calls the ByRef overload of the same name, chosen by its two-argument
             ' signature. Whatever instance it assigns, or Nothing, is returned.
-            Dim success As Boolean = TryConvertTagHexToEPCEncoding(TagHex, instance)
+            TryConvertTagHexToEPCEncoding(TagHex, instance)
 
             Return instance
         Catch exc As Exception
@@ -478,7 +475,7 @@ Partial Public Class CALVENEXPlacard
             Dim instance As EPCEncoding = Nothing
             ' This calls the ByRef overload of the same name. The instance it sets, or
             ' Nothing, is returned, and any exception becomes Nothing.
-            Dim success As Boolean = TryConvertRawURIToEPCEncoding(RawURI, instance)
+            TryConvertRawURIToEPCEncoding(RawURI, instance)
 
             Return instance
         Catch exc As Exception
@@ -530,7 +527,6 @@ Partial Public Class CALVENEXPlacard
             'Value  urn:mellelio:tag:calvenex-placard:1.0.Y
             '-------------------------------------------------------------------------|
             '
-            Dim tag As String = Uri
             Dim header As String
             Dim versionParts() As String
             Dim headerVal, subheaderVal As Byte
@@ -540,7 +536,7 @@ Partial Public Class CALVENEXPlacard
             ' For a matching URI, splitting on colons gives five parts, for example "urn",
             ' "mellelio", "tag", "calvenex-placard" and "1.0.Y", so index 4 is the dotted body.
             ' The color code cannot contain a colon, so the index is fixed.
-            components = tag.Split({":"c})
+            components = Uri.Split({":"c})
             ' "1.0.Y" splits into "1", "0" and "Y"; the pattern allows no further dots.
             versionParts = components(4).Split({"."c})
 
@@ -832,9 +828,7 @@ Partial Public Class CALVENEXPlacard
         ' The four bytes are read as one UInt32 in ByteReader's byte order. DecodeColorCode
         ' reverses this with ByteWriter, so "Y" comes back as "Y" only while both use the same
         ' byte order.
-        Dim ret As UInt32 = br.ReadUInt32()
-
-        Return ret
+        Return br.ReadUInt32()
     End Function
 
     ''' <summary>
