@@ -627,7 +627,7 @@ Public Class CALVENEXEmployee
             ' that this segment exists.
             ' "1.1.AB12" splits into "1", "1" and "AB12". The body pattern allows no extra
             ' dots, so there are always exactly three elements.
-            pcMajMinNum = allSeparate(4).Split(New Char() {"."c})
+            pcMajMinNum = allSeparate(Parsing.SchemeSpecificPartFilterValueSection).Split(New Char() {"."c})
 
             '
             ' Get the two implied numbers as unsigned 8-bit values, 

@@ -538,7 +538,7 @@ Partial Public Class CALVENEXPlacard
             ' The color code cannot contain a colon, so the index is fixed.
             components = Uri.Split({":"c})
             ' "1.0.Y" splits into "1", "0" and "Y"; the pattern allows no further dots.
-            versionParts = components(4).Split({"."c})
+            versionParts = components(Parsing.SchemeSpecificPartFilterValueSection).Split({"."c})
 
             '-------------------------------------
             ' Extract the parts in local variables
