@@ -394,14 +394,12 @@ Public Class CALVENEXEmployee
         '
         ' The first element is the PC, the rest is the tag data.
         '
-        Dim thisHeaderValue As UInt16 = Data(0)
+        Dim gen2PC As UInt16 = Data(0)
         ' Copies elements 1 onward, that is, MaxEncodingLength - 1 words. Element 0 has
         ' already been taken as the PC.
         thisTagData = ArrayEx.GetSubset(Data, 1, MelleLioTag.MaxEncodingLength - 1)
 
-        ' Despite its name, thisHeaderValue holds the whole PC word, and it is passed to the
-        ' Gen2PC parameter of the two-argument overload.
-        Return TryConvertTagDataToCALVENEXEmployee(thisHeaderValue, thisTagData)
+        Return TryConvertTagDataToCALVENEXEmployee(gen2PC, thisTagData)
 
     End Function
 
@@ -613,11 +611,11 @@ Public Class CALVENEXEmployee
             ' Remove the prefix and the EncodingScheme, then split the
             ' remaining dotted fields.
             ' 
-            Dim serialNum As String
+            Dim badge As String
             ' Receives the three dotted fields of the tag body.
-            Dim pcMajMinNum As String()
+            Dim bodyFields As String()
             ' Parsed from the first two dotted fields.
-            Dim start, finish As Byte
+            Dim header, subHeader As Byte
             ' Receives the colon-separated segments of the URI.
             Dim allSeparate As String()
             ' The formal URI splits on ':' into "urn", "mellelio", "tag", the type, and the
@@ -627,19 +625,19 @@ Public Class CALVENEXEmployee
             ' that this segment exists.
             ' "1.1.AB12" splits into "1", "1" and "AB12". The body pattern allows no extra
             ' dots, so there are always exactly three elements.
-            pcMajMinNum = allSeparate(Parsing.SchemeSpecificPartFilterValueSection).Split(New Char() {"."c})
+            bodyFields = allSeparate(Parsing.SchemeSpecificPartFilterValueSection).Split(New Char() {"."c})
 
             '
             ' Get the two implied numbers as unsigned 8-bit values, 
             ' and the Badge ID as a string.
             ' 
-            start = Convert.ToByte(pcMajMinNum(0))
+            header = Convert.ToByte(bodyFields(0))
             ' The regex allows only "1" in this position, so this conversion always yields 1
             ' and cannot throw here.
-            finish = Convert.ToByte(pcMajMinNum(1))
+            subHeader = Convert.ToByte(bodyFields(1))
             ' Already limited by the regex to one to eight of 0-9/A-Z, so the constructor's
             ' checks should accept it.
-            serialNum = pcMajMinNum(2)
+            badge = bodyFields(2)
 
             ' The Catch only rethrows, so a failure from the constructor reaches the caller
             ' unchanged in type.
@@ -647,7 +645,7 @@ Public Class CALVENEXEmployee
 
                 ' The constructor runs the BadgeId setter, which encodes the string into the
                 ' tag fields.
-                outcome = New CALVENEXEmployee(serialNum)
+                outcome = New CALVENEXEmployee(badge)
 
             Catch ex As Exception
 
@@ -853,18 +851,18 @@ Public Class CALVENEXEmployee
     Protected Overloads Shared Function IsBadgeIdValid(ByVal EncodedBadgeId As ULong) As Boolean
 
         ' Receives the decoded text for the regex test.
-        Dim ebi As String
+        Dim badgeText As String
         ' Used to turn the number back into bytes for the character-set decode.
         Dim theBadge As New Utility.ByteWriter
         ' Only the bits kept by EmployeeBadgeIdEncoderMask take part in the decode.
         theBadge.Write(EncodedBadgeId And EmployeeBadgeIdEncoderMask)
         ' Mirrors EncodeBadgeId: the bytes are decoded with URI_GRAPHIC_CHARSET, trimmed, and
         ' every ZERO_CHAR is removed, which takes out the padding that encoding added.
-        ebi = URI_GRAPHIC_CHARSET.GetString(theBadge.GetBytes(), 0, theBadge.GetBytes().Length).Trim().Replace(ZERO_CHAR, "")
+        badgeText = URI_GRAPHIC_CHARSET.GetString(theBadge.GetBytes(), 0, theBadge.GetBytes().Length).Trim().Replace(ZERO_CHAR, "")
 
         ' Returns False instead of throwing, which lets IsValid report a bad badge without an
         ' exception. DecodeBadgeId applies the same test but throws.
-        Return ebi.IsMatchToRegexPattern("^[0-9A-Z]{1,8}$")
+        Return badgeText.IsMatchToRegexPattern("^[0-9A-Z]{1,8}$")
     End Function
 
     ''' <summary>

@@ -527,8 +527,8 @@ Partial Public Class CALVENEXPlacard
             'Value  urn:mellelio:tag:calvenex-placard:1.0.Y
             '-------------------------------------------------------------------------|
             '
-            Dim header As String
-            Dim versionParts() As String
+            Dim colorCode As String
+            Dim bodyParts() As String
             Dim headerVal, subheaderVal As Byte
             Dim components() As String
             Dim exc As Exception
@@ -538,16 +538,16 @@ Partial Public Class CALVENEXPlacard
             ' The color code cannot contain a colon, so the index is fixed.
             components = Uri.Split({":"c})
             ' "1.0.Y" splits into "1", "0" and "Y"; the pattern allows no further dots.
-            versionParts = components(Parsing.SchemeSpecificPartFilterValueSection).Split({"."c})
+            bodyParts = components(Parsing.SchemeSpecificPartFilterValueSection).Split({"."c})
 
             '-------------------------------------
             ' Extract the parts in local variables
             '
-            headerVal = Byte.Parse(versionParts(0))
-            subheaderVal = Byte.Parse(versionParts(1))
-            ' header receives the third dotted part, the color code reference (for example
+            headerVal = Byte.Parse(bodyParts(0))
+            subheaderVal = Byte.Parse(bodyParts(1))
+            ' colorCode receives the third dotted part, the color code reference (for example
             ' "Y"), which the constructor below encodes.
-            header = versionParts(2)
+            colorCode = bodyParts(2)
 
             '---------------------------------------------------------------
             ' Create the tag. No error-checking, though, because the Regex
@@ -557,7 +557,7 @@ Partial Public Class CALVENEXPlacard
                 ' The public constructor checks the reference again through EncodeColorCode.
                 ' The full pattern has already limited it to 1 to 4 upper-case letters or
                 ' digits, so that check passes for any URI that reaches this point.
-                ParseTagEncodingURI = New CALVENEXPlacard(header)
+                ParseTagEncodingURI = New CALVENEXPlacard(colorCode)
             Catch exc
                 Throw exc
             End Try

@@ -60,7 +60,7 @@ Public Class CALVENEXPlacardFactory
     End Function
 
     Public Overrides Function Create(ByVal Gen2PC As UInt16, ByVal EPCData() As UInt16) As TDS.NonEPCTag
-        Return [Create](CALVENEXPlacard.NumBits, Gen2PC, EPCData)
+        Return Create(CALVENEXPlacard.NumBits, Gen2PC, EPCData)
     End Function
 
     ''' <summary>

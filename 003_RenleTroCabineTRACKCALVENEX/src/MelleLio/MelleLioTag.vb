@@ -112,13 +112,13 @@ Namespace MelleLio
             Get
 
                 'Look up the derived classes specific identifier string and build the prefix.
-                Dim _UriTagType As String = Me._UriTagType
-                If _UriTagType Is Nothing Then
+                Dim tagType As String = Me._UriTagType
+                If tagType Is Nothing Then
                     Return Nothing
                 End If
 
-                ' With _UriTagType "calvenex-1" this gives "urn:mellelio:tag:calvenex-1:".
-                Return String.Concat(UriMelleLioTagTypePrefix, _UriTagType, ":")
+                ' With tagType "calvenex-1" this gives "urn:mellelio:tag:calvenex-1:".
+                Return String.Concat(UriMelleLioTagTypePrefix, tagType, ":")
 
             End Get
         End Property
