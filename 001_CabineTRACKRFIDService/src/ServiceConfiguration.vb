@@ -8,7 +8,7 @@ Imports System.Xml.Serialization
 Public Class CabineTRACKRFIDServiceConfig
     Public ReaderConfigList As New List(Of ReaderConfiguration)
     Public XmlServicePort As Integer = XmlServer.DEFAULT_XML_PORT_NUMBER
-    Public WebServicePort As Integer = 80
+    Public WebServicePort As Integer = WebServer.DEFAULT_HTTP_PORT_NUMBER
 End Class
 
 ''' <summary>

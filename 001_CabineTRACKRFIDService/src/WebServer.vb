@@ -63,7 +63,7 @@ Public Class WebServer
 	End Sub
 
 	Public Sub New()
-		Me.New(80)
+		Me.New(DEFAULT_HTTP_PORT_NUMBER)
 	End Sub
 
 	Public Sub New(Port As Integer)
