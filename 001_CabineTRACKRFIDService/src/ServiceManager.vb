@@ -113,7 +113,7 @@ Public Class ServiceManager
                     Continue Do
                 End If
 
-                [Event] = WaitHandle.WaitAny(CType(WakeUpHandles, WaitHandle()),
+                [Event] = WaitHandle.WaitAny(WakeUpHandles,
                                              WakeUpInterval_ms,
                                              False)
 
