@@ -85,8 +85,7 @@ Public MustInherit Class XmlMessage
     Public Shared Function XmlDeserialize(XmlText As String) As XmlMessage
         For Each cmt As Type In ConcreteMessageTypes
             Try
-                Dim xm As XmlMessage = CType(XmlHelper.XmlDeserialize(XmlText, cmt), XmlMessage)
-                Return xm
+                Return CType(XmlHelper.XmlDeserialize(XmlText, cmt), XmlMessage)
             Catch ex As Exception
                 Continue For
             End Try
@@ -96,8 +95,7 @@ Public MustInherit Class XmlMessage
 
     Public Shared Function TryXmlDeserialize(XmlText As String) As XmlMessage
         Try
-            Dim xm As XmlMessage = XmlDeserialize(XmlText)
-            Return xm
+            Return XmlDeserialize(XmlText)
         Catch ex As Exception
             Return Nothing
         End Try

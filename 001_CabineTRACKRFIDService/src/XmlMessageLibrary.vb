@@ -45,8 +45,7 @@ Public Class EchoRequest
     ''' Unlike the TryXmlDeserialize helpers, this lets any parse exception reach the caller.
     ''' </summary>
     Public Shared Function Deserialize(ByVal XmlText As String) As EchoRequest
-        Dim er As EchoRequest = XmlHelper.XmlDeserialize(Of EchoRequest)(XmlText)
-        Return er
+        Return XmlHelper.XmlDeserialize(Of EchoRequest)(XmlText)
     End Function
 
 End Class
@@ -79,8 +78,7 @@ Public Class EchoResponse
     End Function
 
     Public Shared Function Deserialize(ByVal XmlText As String) As EchoResponse
-        Dim er As EchoResponse = XmlHelper.XmlDeserialize(Of EchoResponse)(XmlText)
-        Return er
+        Return XmlHelper.XmlDeserialize(Of EchoResponse)(XmlText)
     End Function
 
 End Class
@@ -153,8 +151,7 @@ Public Class ReadTagRequest
     End Function
 
     Public Shared Function Deserialize(ByVal XmlText As String) As ReadTagRequest
-        Dim rr As ReadTagRequest = XmlHelper.XmlDeserialize(Of ReadTagRequest)(XmlText)
-        Return rr
+        Return XmlHelper.XmlDeserialize(Of ReadTagRequest)(XmlText)
     End Function
 
 End Class
@@ -187,8 +184,7 @@ Public Class ReadTagResponse
     End Function
 
     Public Shared Function Deserialize(ByVal XmlText As String) As ReadTagResponse
-        Dim brr As ReadTagResponse = XmlHelper.XmlDeserialize(Of ReadTagResponse)(XmlText)
-        Return brr
+        Return XmlHelper.XmlDeserialize(Of ReadTagResponse)(XmlText)
     End Function
 
 End Class
@@ -218,8 +214,7 @@ Public Class WriteTagRequest
     End Function
 
     Public Shared Function Deserialize(ByVal XmlText As String) As WriteTagRequest
-        Dim rr As WriteTagRequest = XmlHelper.XmlDeserialize(Of WriteTagRequest)(XmlText)
-        Return rr
+        Return XmlHelper.XmlDeserialize(Of WriteTagRequest)(XmlText)
     End Function
 End Class
 
@@ -242,8 +237,7 @@ Public Class WriteTagResponse
     End Function
 
     Public Shared Function Deserialize(ByVal XmlText As String) As WriteTagResponse
-        Dim brr As WriteTagResponse = XmlHelper.XmlDeserialize(Of WriteTagResponse)(XmlText)
-        Return brr
+        Return XmlHelper.XmlDeserialize(Of WriteTagResponse)(XmlText)
     End Function
 End Class
 
@@ -281,8 +275,7 @@ Public Class StartInventoryRequest
     End Function
 
     Public Shared Function Deserialize(ByVal XmlText As String) As StartInventoryRequest
-        Dim brr As StartInventoryRequest = XmlHelper.XmlDeserialize(Of StartInventoryRequest)(XmlText)
-        Return brr
+        Return XmlHelper.XmlDeserialize(Of StartInventoryRequest)(XmlText)
     End Function
 End Class
 
@@ -304,8 +297,7 @@ Public Class StartInventoryResponse
     End Function
 
     Public Shared Function Deserialize(ByVal XmlText As String) As StartInventoryResponse
-        Dim brr As StartInventoryResponse = XmlHelper.XmlDeserialize(Of StartInventoryResponse)(XmlText)
-        Return brr
+        Return XmlHelper.XmlDeserialize(Of StartInventoryResponse)(XmlText)
     End Function
 End Class
 
@@ -333,8 +325,7 @@ Public Class PollInventoryRequest
     End Function
 
     Public Shared Function Deserialize(ByVal XmlText As String) As PollInventoryRequest
-        Dim rr As PollInventoryRequest = XmlHelper.XmlDeserialize(Of PollInventoryRequest)(XmlText)
-        Return rr
+        Return XmlHelper.XmlDeserialize(Of PollInventoryRequest)(XmlText)
     End Function
 End Class
 
@@ -388,8 +379,7 @@ Public Class PollInventoryResponse
     End Function
 
     Public Shared Function Deserialize(ByVal XmlText As String) As PollInventoryResponse
-        Dim brr As PollInventoryResponse = XmlHelper.XmlDeserialize(Of PollInventoryResponse)(XmlText)
-        Return brr
+        Return XmlHelper.XmlDeserialize(Of PollInventoryResponse)(XmlText)
     End Function
 End Class
 
@@ -416,8 +406,7 @@ Public Class ClearAntennaBufferRequest
     End Function
 
     Public Shared Function Deserialize(ByVal XmlText As String) As ClearAntennaBufferRequest
-        Dim brr As ClearAntennaBufferRequest = XmlHelper.XmlDeserialize(Of ClearAntennaBufferRequest)(XmlText)
-        Return brr
+        Return XmlHelper.XmlDeserialize(Of ClearAntennaBufferRequest)(XmlText)
     End Function
 End Class
 
@@ -446,8 +435,7 @@ Public Class ClearAntennaBufferResponse
     End Function
 
     Public Shared Function Deserialize(ByVal XmlText As String) As ClearAntennaBufferResponse
-        Dim brr As ClearAntennaBufferResponse = XmlHelper.XmlDeserialize(Of ClearAntennaBufferResponse)(XmlText)
-        Return brr
+        Return XmlHelper.XmlDeserialize(Of ClearAntennaBufferResponse)(XmlText)
     End Function
 End Class
 
@@ -472,7 +460,6 @@ Public Class StopInventoryRequest
     End Function
 
     Public Shared Function Deserialize(ByVal XmlText As String) As StopInventoryRequest
-        Dim brr As StopInventoryRequest = XmlHelper.XmlDeserialize(Of StopInventoryRequest)(XmlText)
-        Return brr
+        Return XmlHelper.XmlDeserialize(Of StopInventoryRequest)(XmlText)
     End Function
 End Class
