@@ -104,8 +104,6 @@ Public Class ServiceManager
 
         Do
             Try
-                Dim [Event] As Integer
-
                 ' A zero-timeout check, so a terminate signal is seen at the top of the next
                 ' pass.
                 If TerminateEvent.WaitOne(0, False) Then
@@ -113,9 +111,9 @@ Public Class ServiceManager
                     Continue Do
                 End If
 
-                [Event] = WaitHandle.WaitAny(WakeUpHandles,
-                                             WakeUpInterval_ms,
-                                             False)
+                WaitHandle.WaitAny(WakeUpHandles,
+                                   WakeUpInterval_ms,
+                                   False)
 
             Catch ex As Exception
                 ' The exception is logged and the loop continues, so one failure does not end
@@ -460,7 +458,6 @@ Public Class ServiceManager
             Dim ReaderVal As Reader = GetLicensedReader(Req.ReaderName, ErrMsg)
 
             If (ReaderVal IsNot Nothing) Then
-                Dim EPCData As String = Nothing
                 Dim WriteResult As String = Nothing
                 Dim Suceeded As Boolean = False
 
@@ -855,7 +852,7 @@ Public Class ServiceManager
                 Dim DataPath As String = IO.Path.GetDirectoryName(FilePath)
 
                 If Not (IO.Directory.Exists(DataPath)) Then
-                    Dim Dir As IO.DirectoryInfo = IO.Directory.CreateDirectory(DataPath)
+                    IO.Directory.CreateDirectory(DataPath)
                 End If
 
                 Configuration = New CabineTRACKRFIDServiceConfig

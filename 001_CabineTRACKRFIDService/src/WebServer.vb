@@ -209,7 +209,7 @@ Public Class WebServer
 		Using s
 			Select Case True
 				Case mSSIExtensions.Contains(LCase(x))
-					Dim headersSent As Boolean = Request.Response.SendHeaders()
+					Request.Response.SendHeaders()
 					Dim writer As New IO.StreamWriter(
 			Request.Response.OpenHttpStream()
 			)
