@@ -417,20 +417,20 @@ Public Class ServiceManager
             If (ReaderVal IsNot Nothing) Then
                 Dim EPCData As String = Nothing
                 Dim ReadResult As String = Nothing
-                Dim Suceeded As Boolean = False
+                Dim Succeeded As Boolean = False
 
-                Suceeded = ReaderVal.ReadTag(EPCData, ReadResult)
+                Succeeded = ReaderVal.ReadTag(EPCData, ReadResult)
 
                 ' A successful read carries the EPC data and no message. A failed one carries
                 ' ReadResult as the message and no EPC data.
-                If (Suceeded) Then
+                If (Succeeded) Then
                     Return New ReadTagResponse(Req.ReaderName,
-                                               Suceeded,
+                                               Succeeded,
                                                EPCData,
                                                Nothing)
                 Else
                     Return New ReadTagResponse(Req.ReaderName,
-                                               Suceeded,
+                                               Succeeded,
                                                Nothing,
                                                ReadResult)
                 End If
@@ -459,18 +459,18 @@ Public Class ServiceManager
 
             If (ReaderVal IsNot Nothing) Then
                 Dim WriteResult As String = Nothing
-                Dim Suceeded As Boolean = False
+                Dim Succeeded As Boolean = False
 
-                Suceeded = ReaderVal.WriteTag(Req.EPCData,
-                                              WriteResult)
+                Succeeded = ReaderVal.WriteTag(Req.EPCData,
+                                               WriteResult)
 
-                If (Suceeded) Then
+                If (Succeeded) Then
                     Return New WriteTagResponse(Req.ReaderName,
-                                                Suceeded,
+                                                Succeeded,
                                                 Nothing)
                 Else
                     Return New WriteTagResponse(Req.ReaderName,
-                                                Suceeded,
+                                                Succeeded,
                                                 WriteResult)
                 End If
             Else
@@ -495,12 +495,12 @@ Public Class ServiceManager
 
             If (ReaderVal IsNot Nothing) Then
                 Dim ResultText As String = Nothing
-                Dim Suceeded As Boolean = False
+                Dim Succeeded As Boolean = False
 
-                Suceeded = ReaderVal.StartInventory(Req.ReaderMode,
-                                                    ResultText)
+                Succeeded = ReaderVal.StartInventory(Req.ReaderMode,
+                                                     ResultText)
 
-                If (Suceeded) Then
+                If (Succeeded) Then
                     Return New StartInventoryResponse(Req.ReaderName,
                                                       True,
                                                       Nothing)
@@ -531,23 +531,23 @@ Public Class ServiceManager
 
             If (ReaderVal IsNot Nothing) Then
                 Dim TagsInAntennaBuf As List(Of Reader.TagActivity) = Nothing
-                Dim MaxTagsInAntennaBuf As Integer = 0
+                Dim RemainingTags As Integer = 0
                 Dim ResultText As String = Nothing
-                Dim Suceeded As Boolean = False
+                Dim Succeeded As Boolean = False
 
-                Suceeded = ReaderVal.PollInventory(Req.MaxTags,
-                                                   TagsInAntennaBuf,
-                                                   MaxTagsInAntennaBuf,
-                                                   ResultText)
+                Succeeded = ReaderVal.PollInventory(Req.MaxTags,
+                                                    TagsInAntennaBuf,
+                                                    RemainingTags,
+                                                    ResultText)
 
-                If (Suceeded) Then
+                If (Succeeded) Then
                     Return New PollInventoryResponse(Req.ReaderName,
                                                      True,
                                                      TagsInAntennaBuf,
-                                                     MaxTagsInAntennaBuf,
+                                                     RemainingTags,
                                                      Nothing)
                 Else
-                    ' On failure the tag list is Nothing and the buffer size 0, whatever
+                    ' On failure the tag list is Nothing and the remaining count 0, whatever
                     ' PollInventory left in them.
                     Return New PollInventoryResponse(Req.ReaderName,
                                                      False,
@@ -579,12 +579,12 @@ Public Class ServiceManager
 
             If (ReaderVal IsNot Nothing) Then
                 Dim ResultText As String = Nothing
-                Dim Suceeded As Boolean = False
+                Dim Succeeded As Boolean = False
 
-                Suceeded = ReaderVal.ClearAntennaBuffer(Req.AntennaId,
-                                                        ResultText)
+                Succeeded = ReaderVal.ClearAntennaBuffer(Req.AntennaId,
+                                                         ResultText)
 
-                If (Suceeded) Then
+                If (Succeeded) Then
                     Return New ClearAntennaBufferResponse(Req.ReaderName,
                                                           True,
                                                           Nothing)
@@ -615,11 +615,11 @@ Public Class ServiceManager
 
             If (ReaderVal IsNot Nothing) Then
                 Dim ResultText As String = Nothing
-                Dim Suceeded As Boolean = False
+                Dim Succeeded As Boolean = False
 
-                Suceeded = ReaderVal.StopInventory(ResultText)
+                Succeeded = ReaderVal.StopInventory(ResultText)
 
-                If (Suceeded) Then
+                If (Succeeded) Then
                     Return New StopInventoryResponse(Req.ReaderName,
                                                      True,
                                                      Nothing)
@@ -650,7 +650,7 @@ Public Class ServiceManager
     Protected Function SSIMethod_GetReaderStatusTableEntries() As String
         Try
             Dim Rows() As String
-            Dim ser As String
+            Dim Status As String
             Dim i As Integer
             Dim cfg As ReaderConfiguration
             Dim Rdr As Reader
@@ -666,7 +666,7 @@ Public Class ServiceManager
                 For i = 0 To mConfiguration.ReaderConfigList.Count - 1
                     cfg = mConfiguration.ReaderConfigList.Item(i)
                     Rdr = FindReader(cfg.FriendlyName)
-                    ser = GetReaderStatus(Rdr)
+                    Status = GetReaderStatus(Rdr)
                     ' For a configured reader the manager does not know, Lic is Nothing. The
                     ' row then shows status UNMANAGED and licence UNLICENSED.
                     Lic = If(Rdr Is Nothing, Nothing, Rdr.ReaderCfg)
@@ -675,7 +675,7 @@ Public Class ServiceManager
                                                 False,
                                                 String.Format("/xmlserver/xml/?AddReader&name={0}", cfg.FriendlyName),
                                                 cfg.ReaderId,
-                                                ser,
+                                                Status,
                                                 GetLicenseStatus(Rdr, Lic))
                 Next
             End SyncLock
