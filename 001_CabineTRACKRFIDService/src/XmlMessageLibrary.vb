@@ -345,11 +345,11 @@ Public Class PollInventoryResponse
 
     End Sub
 
-    Public Sub New(ByVal ReaderName As String, ByVal Success As Boolean, EPCDataList As List(Of Reader.TagActivity), ByVal RemainingCount As Integer, Optional ByVal ErrMsg As String = Nothing)
+    Public Sub New(ByVal ReaderName As String, ByVal Success As Boolean, TagList As List(Of Reader.TagActivity), ByVal RemainingCount As Integer, Optional ByVal ErrMsg As String = Nothing)
         MyBase.New(ReaderName, Success, ErrMsg)
         ' The caller's list object itself is stored, so changes made to it after construction
         ' show in this response.
-        Me.TagList = EPCDataList
+        Me.TagList = TagList
         Me.RemainingCount = RemainingCount
     End Sub
 

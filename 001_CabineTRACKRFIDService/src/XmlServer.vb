@@ -26,7 +26,7 @@ Public Class XmlServer
         MyBase.New(LocalAddress, Port, "XmlSrv")
     End Sub
 
-    Sub AddRequstHandler(ByVal ReqName As String, ByVal RequestHandler As RequestHandlerDelegate)
+    Sub AddRequestHandler(ByVal ReqName As String, ByVal RequestHandler As RequestHandlerDelegate)
         mRequestHandlers.Add(ReqName, RequestHandler)
     End Sub
 
