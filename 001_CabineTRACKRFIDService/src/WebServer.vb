@@ -81,10 +81,10 @@ Public Class WebServer
 	 )
 		MyBase.OnValidRequestReceived(Client, Request)
 		' Now handle the request...
-		Dim x As String = Request.Method
-		If x = "GET" Then
+		Dim Method As String = Request.Method
+		If Method = "GET" Then
 			ProcessGetRequest(Client, Request)
-		ElseIf x = "POST" Then
+		ElseIf Method = "POST" Then
 			ProcessPostRequest(Client, Request)
 		Else
 			' Other verbs are only logged; no response is written here.
@@ -129,7 +129,7 @@ Public Class WebServer
 				Else
 					webFileStream = Nothing
 				End If
-			Catch x As Exception
+			Catch ex As Exception
 				webFileStream = Nothing
 			End Try
 
@@ -181,11 +181,11 @@ Public Class WebServer
 				 "No known POST target"
 				 )
 			End If
-		Catch x As Exception
+		Catch ex As Exception
 			Logger.Log(
 			 LogLevel.Warning,
 			 "Invalid POST received: {0}",
-			 x
+			 ex
 			 )
 			Throw New HttpNotFoundException(String.Format(
 			 "/{0} not found.", Request.HttpFile)
@@ -199,16 +199,16 @@ Public Class WebServer
 		ByVal RelPath As String,
 		ByVal s As System.IO.Stream
 		)
-		Dim x As String = IO.Path.GetExtension(RelPath)
+		Dim Extension As String = IO.Path.GetExtension(RelPath)
 
-		Request.Response.ContentType = ContentTypes.GetExtensionType(x)
+		Request.Response.ContentType = ContentTypes.GetExtensionType(Extension)
 
 		' Only pages with an SSI extension (.html, .shtml and those added by AddExtension) get
 		' directive expansion. Everything else is streamed unchanged. The file or resource
 		' stream is closed when the page is sent, or when sending it fails.
 		Using s
 			Select Case True
-				Case mSSIExtensions.Contains(LCase(x))
+				Case mSSIExtensions.Contains(LCase(Extension))
 					Request.Response.SendHeaders()
 					Dim writer As New IO.StreamWriter(
 			Request.Response.OpenHttpStream()
@@ -229,26 +229,26 @@ Public Class WebServer
 
 	Protected Sub StreamSSI(sr As IO.StreamReader, sw As IO.StreamWriter)
 		' The whole page is read into memory before directives are replaced.
-		Dim x = sr.ReadToEnd
+		Dim Page = sr.ReadToEnd
 		Dim r As New Text.RegularExpressions.Regex(
 		 "<!--#(?<cmd>[a-z_][a-z0-9_]*)\s*(?<args>.*)\s*-->",
 		 Text.RegularExpressions.RegexOptions.IgnoreCase
 		)
 
-		x = r.Replace(x, AddressOf ReplaceSSI)
-		sw.Write(x)
+		Page = r.Replace(Page, AddressOf ReplaceSSI)
+		sw.Write(Page)
 	End Sub
 
 	Private Function ReplaceSSI(m As Text.RegularExpressions.Match) As String
 		Dim cmd As String = m.Groups("cmd").Value
-		' args holds "cmd=<name>": x is its key with the "=", args the name.
+		' args holds "cmd=<name>": Key is its key with the "=", args the name.
 		Dim kv() As String = m.Groups("args").Value.Split(New Char() {"="c}, 2)
-		Dim x As String = kv(0).Trim & If(kv.Length > 1, "=", "")
+		Dim Key As String = kv(0).Trim & If(kv.Length > 1, "=", "")
 		Dim args As String = If(kv.Length > 1, kv(1).Trim, "")
 		Select Case LCase(cmd)
 			Case "exec"
 				' cmd=<foo>
-				Select Case LCase(x)
+				Select Case LCase(Key)
 					Case "cmd="
 						Dim execMethod As SSIExecMethodDelegate = Nothing
 						If mSSIExecMethods.TryGetValue(args, execMethod) Then
