@@ -1,15 +1,10 @@
-Imports System.Configuration.Install
 Imports RenleTro
 Imports RenleTro.Logger
 Imports RenleTro.Threading
 Imports RenleTro.RFID.EPCglobal
 Imports RenleTro.CabineTRACK.CALVENEX
 Imports System.Reflection
-Imports System.RuntimeTypeHandle
-Imports Microsoft.VisualBasic.CompilerServices
-Imports System.ServiceProcess.ServiceControllerStatus
 Imports System.Threading
-Imports System.Threading.Thread
 Imports System.Xml.Serialization
 Imports RenleTro.RFID.Impinj
 Imports RenleTro.RFID

@@ -1,14 +1,6 @@
-Imports System.Configuration.Install
-Imports System.ServiceProcess
-
 Imports RenleTro
-Imports RenleTro.RFID
-Imports RenleTro.RFID.Epcglobal
-Imports RenleTro.RFID.Impinj
 Imports RenleTro.Logger
 Imports RenleTro.MicroHttpd
-Imports RenleTro.CabineTRACK
-Imports RenleTro.CabineTRACK.CALVENEX
 
 Public Class WebServer
 	Inherits HttpServer

@@ -1,9 +1,6 @@
 Imports RenleTro
 Imports RenleTro.Utility
-Imports System.Xml
 Imports System.Xml.Serialization
-Imports System.Text.RegularExpressions
-Imports RE = System.Text.RegularExpressions.RegexOptions
 
 ''' <summary>
 ''' The echo pair carries only Text and is not tied to any reader.
